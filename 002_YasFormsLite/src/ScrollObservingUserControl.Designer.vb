@@ -1,0 +1,8 @@
+Partial Class ScrollObservingUserControl
+    Inherits System.Windows.Forms.UserControl
+
+    Private Sub InitializeComponent()
+        Me.Name = "ScrollObservingUserControl"
+    End Sub
+
+End Class
