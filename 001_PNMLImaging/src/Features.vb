@@ -30,7 +30,7 @@ Public Module Features
     ''' With Name "P1" and Id "p1": both switches on gives "P1 (p1)", only identifiers gives "(p1)",
     ''' and neither gives an empty string.
     ''' </summary>
-    Function NameToDisplay(ByVal obj As PNML.PNMLObject) As String
+    <System.Runtime.CompilerServices.Extension()> Function NameToDisplay(ByVal obj As PNML.IPNMLObject) As String
         Dim str As String = ""
         If DrawAssignedNames.Value Then
             str &= obj.Name

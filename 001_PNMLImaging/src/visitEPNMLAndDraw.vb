@@ -1,4 +1,3 @@
-Imports PNML = PNML
 Imports System.Drawing.Drawing2D
 Imports System.Drawing
 

@@ -20,7 +20,7 @@ Public Module CopyPaste
 
     Public Function PNMLDataObject(ByVal net As PNMLNet) As DataObject
         Dim dobj As New DataObject
-        Dim xml As New Text.StringBuilder
+        Dim xml As New StringBuilder
         Try
             ' The clone takes the origin shift, so the caller's net keeps its coordinates; only
             ' the clipboard copy is moved to the left-top.

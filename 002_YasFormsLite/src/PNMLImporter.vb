@@ -98,7 +98,7 @@ START:
             End If    ' else
 
             Dim tr As System.IO.TextReader = New System.IO.StreamReader(filename)
-            Return PNMLIO.PNMLIO.ImportLola(tr)
+            Return PNML2Lola.IO.ImportLola(tr)
         Catch ex As Exception
             Return Nothing
         End Try

@@ -79,7 +79,7 @@ Public Class PNMLNetExporter
     Dim ext As String = System.IO.Path.GetExtension(filepath)
     If (ext = ".lola") Then
       Try
-        PNMLIO.PNMLIO.exportToLola(sel.Net.Document, New System.IO.StreamWriter(New System.IO.FileStream(filepath, System.IO.FileMode.Create)))
+        PNML2Lola.IO.ExportToLola(sel.Net.Document, New System.IO.StreamWriter(New System.IO.FileStream(filepath, System.IO.FileMode.Create)))
       Catch ex As Exception
         ' Errors from creating the file or writing LoLA text are shown to the user, not
         ' rethrown.

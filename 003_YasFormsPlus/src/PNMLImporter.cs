@@ -5,7 +5,6 @@ using System.IO;
 using BPMN2PNML;
 using PNMLIO;
 using PNML2Lola;
-using PNMLGenerics;
 using PNMLUtilities;
 using PNML;
 using System.Xml;

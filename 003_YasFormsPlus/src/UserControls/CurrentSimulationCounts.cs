@@ -4,7 +4,6 @@ using System.ComponentModel;
 using System.Windows.Forms;
 
 using PNMLUtilities;
-using PNMLGenerics;
 using PNMLTokenGame;
 
 namespace YasFormsPlus.UserControls

@@ -6,7 +6,6 @@ using BaseControls;
 using PNML;
 using PNMLTokenGame;
 using PNMLUtilities;
-using PNMLGenerics;
 namespace YasFormsPlus.UserControls
 {
 public class RunReporter : UserControl
