@@ -69,6 +69,7 @@ Public Class PNMLImageExporterLite
     End Property
 
     Public Function Save(ByVal sel As IPNMLSelectionRO, ByVal asUmlAd As Boolean) As Boolean
+        rememberCall(sel, asUmlAd)
         ' Suggests the net's file name without its extension; the dialog supplies the extension.
         sfdExport.FileName = System.IO.Path.GetFileNameWithoutExtension(sel.Net.Document.FilePath)
         If sfdExport.ShowDialog() <> DialogResult.OK Then
@@ -76,6 +77,9 @@ Public Class PNMLImageExporterLite
         End If
 
         Dim filename As String = sfdExport.FileName
+        ' An entry with a processor (AddProcessor) is saved by it.
+        Dim processed As Boolean? = runProcessor(sfdExport.FilterIndex, filename)
+        If processed.HasValue Then Return processed.Value
         ' Filter entry 4 is the black-and-white PostScript one; every other choice exports in
         ' color.
         Return saveCurrentViewAsImage(sel, filename, Not (sfdExport.FilterIndex = 4), asUmlAd)

@@ -80,6 +80,7 @@ Public Class PNMLNetExporter
     If (ext = ".lola") Then
       Try
         PNML2Lola.IO.ExportToLola(sel.Net.Document, New System.IO.StreamWriter(New System.IO.FileStream(filepath, System.IO.FileMode.Create)))
+        Return True
       Catch ex As Exception
         ' Errors from creating the file or writing LoLA text are shown to the user, not
         ' rethrown.

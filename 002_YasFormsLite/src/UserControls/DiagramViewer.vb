@@ -84,7 +84,7 @@ Partial Public Class DiagramViewer
     End Property
 
     Public Event DiagramScaleChanged()
-    Private _scale As PointF
+    Private _scale As New PointF(1, 1)
     Const minScale As Single = 1 / 256
     Const maxScale As Single = 256
     Public Property DiagramScale() As PointF
@@ -489,7 +489,8 @@ Partial Public Class DiagramViewer
         End If
     End Sub
 
-    Private Sub DiagramViewer_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub DiagramViewer_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        myInitialize()
         AddHandler EditState.NetChanged, AddressOf reflectNetChanged
         ' Until this runs, updateAutoScrollParameters does nothing.
         Me.AutoSyncScroll = True
@@ -531,7 +532,7 @@ Partial Public Class DiagramViewer
         Me.Invalidate()
     End Sub
 
-    Private Sub DiagramViewer_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub DiagramViewer_SizeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.SizeChanged
         If Not Created Then
             Return
         End If
@@ -545,13 +546,13 @@ Partial Public Class DiagramViewer
 
     End Sub
 
-    Private Sub DiagramViewer_VisibleChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub DiagramViewer_VisibleChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.VisibleChanged
         If Visible Then
             Focus()
         End If
     End Sub
 
-    Private Sub DiagramViewer_EnabledChanged(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub DiagramViewer_EnabledChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.EnabledChanged
         Me.Invalidate()
     End Sub
 

@@ -58,6 +58,9 @@ namespace YasFormsPlus.UserControls
 			this.tvInterPat.Size = new System.Drawing.Size(144, 144);
 			this.tvInterPat.Sorted = true;
 			this.tvInterPat.TabIndex = 17;
+			this.tvInterPat.AfterSelect += new System.Windows.Forms.TreeViewEventHandler(this.tvNet_AfterSelect);
+			this.tvInterPat.AfterLabelEdit += new System.Windows.Forms.NodeLabelEditEventHandler(this.tvNet_AfterLabelEdit);
+			this.tvInterPat.Leave += new System.EventHandler(this.tvNet_Leave);
 			// 
 			// InterPatTreeView
 			// 

@@ -1,0 +1,53 @@
+Imports PNML
+
+' Job 13: a host puts a DiagramViewer on a form and shows a net read from a PNML file.
+Public Class ViewerTests
+
+    Private Shared Function Render(viewer As Control) As Bitmap
+        Dim bmp As New Bitmap(viewer.Width, viewer.Height)
+        viewer.DrawToBitmap(bmp, New Rectangle(Point.Empty, viewer.Size))
+        Return bmp
+    End Function
+
+    ''' <summary>The rendered colour at diagram point (x, y).</summary>
+    Private Shared Function At(bmp As Bitmap, viewer As YasFormsLite.UserControls.DiagramViewer, x As Single, y As Single) As Integer
+        Dim lt = viewer.LeftTopAsPnml, sc = viewer.DiagramScale
+        Return bmp.GetPixel(CInt((x - lt.X) * sc.X), CInt((y - lt.Y) * sc.Y)).ToArgb()
+    End Function
+
+    <Fact>
+    Public Sub ViewerShowsTheNetZoomsAndFocusesASubnet()
+        Dim net = PNMLIO.PNMLIO.ImportFile(DataFile("draw-petri.pnml"))
+        Dim green = Color.FromArgb(153, 204, 0).ToArgb(), yellow = Color.Yellow.ToArgb()
+        Using form As New Form()
+            form.ClientSize = New Size(660, 420)
+            Dim viewer As New YasFormsLite.UserControls.DiagramViewer()
+            viewer.Bounds = New Rectangle(0, 0, 640, 400)
+            form.Controls.Add(viewer)
+            form.Show()
+            Application.DoEvents()
+            viewer.Initialize(net.ContentAsSelection)
+
+            ' transition t1 at (160, 80) and case-sensitive place p2 at (260, 80)
+            Dim bmp = Render(viewer)
+            Assert.Equal(green, At(bmp, viewer, 160, 80))
+            Assert.Equal(yellow, At(bmp, viewer, 260, 80))
+
+            viewer.DiagramScale = New PointF(2, 2)
+            viewer.LeftTopAsPnml = PointF.Empty
+            bmp = Render(viewer)
+            Assert.Equal(green, bmp.GetPixel(320, 160).ToArgb())
+            Assert.Equal(yellow, bmp.GetPixel(520, 160).ToArgb())
+
+            Dim changes = 0
+            AddHandler viewer.NetChanged, Sub() changes += 1
+            viewer.TryFocus("sub")
+            Assert.Equal(1, changes)
+            ' the subnet's transition ts at (100, 60); t1's place is empty now
+            bmp = Render(viewer)
+            Assert.Equal(green, At(bmp, viewer, 100, 60))
+            Assert.NotEqual(green, At(bmp, viewer, 160, 80))
+        End Using
+    End Sub
+
+End Class
