@@ -45,9 +45,7 @@ namespace YasFormsPlus
 
 		public bool saveAsLola(string fileTypeName, string filePath)
 		{
-			// The stream is opened with OpenOrCreate, which does not truncate, so a shorter export
-			// over an existing file leaves the old tail in place.
-			IO.ExportToLola(_sel.Net.Document, new StreamWriter(new FileStream(filePath, FileMode.OpenOrCreate)));
+			IO.ExportToLola(_sel.Net.Document, new StreamWriter(new FileStream(filePath, FileMode.Create)));
 			return true;		
 		}
 		

@@ -13,7 +13,7 @@ Public Module Host
 
         Dim panel As New YasFormsLite.UserControls.DiagramManualGamePanel With {.Dock = DockStyle.Fill}
         Dim tree As New YasFormsPlus.UserControls.NetTree With {.Dock = DockStyle.Left, .Width = 180}
-        Dim window As New Form With {.Text = doc.Name, .Size = New Size(1000, 700)}
+        Dim window As New Form With {.Text = doc.Name, .Size = New Size(1150, 650)}
         window.Controls.Add(panel)
         window.Controls.Add(tree)
 

@@ -143,7 +143,7 @@ Namespace PNMLTokenGame
         End Function
 
         ''' <summary>A snapshot: tokens and jobs are shared (never changed), lists and case ends copied.</summary>
-        Private Class Snapshot
+        Private Class StateSnapshot
             Friend Now As Double
             Friend Places As New Dictionary(Of String, List(Of PNMLToken))
             Friend Jobs As List(Of PNMLJob)
@@ -153,7 +153,7 @@ Namespace PNMLTokenGame
         End Class
 
         Public Function TakeSnapshot() As Object Implements IRestorable.TakeSnapshot
-            Dim s As New Snapshot With {.Now = Now, .Jobs = New List(Of PNMLJob)(_transitionMarking.Jobs), .Cases = New List(Of PNMLCase)(Cases)}
+            Dim s As New StateSnapshot With {.Now = Now, .Jobs = New List(Of PNMLJob)(_transitionMarking.Jobs), .Cases = New List(Of PNMLCase)(Cases)}
             For Each kv As KeyValuePair(Of String, PNMLTokens) In _places
                 s.Places(kv.Key) = New List(Of PNMLToken)(kv.Value.List)
             Next
@@ -165,7 +165,7 @@ Namespace PNMLTokenGame
         End Function
 
         Public Sub Restore(ByVal snapshot As Object) Implements IRestorable.Restore
-            Dim s As Snapshot = CType(snapshot, Snapshot)
+            Dim s As StateSnapshot = CType(snapshot, StateSnapshot)
             Now = s.Now
             _places = New Dictionary(Of String, PNMLTokens)
             For Each kv As KeyValuePair(Of String, List(Of PNMLToken)) In s.Places
@@ -462,7 +462,7 @@ Namespace PNMLTokenGame
             Next
             Return result
         End Function
-        ''' <summary>Case of the first token each case-sensitive input offers; else the case of the token taken first.</summary>
+        ''' <summary>The cases with a token in a case-sensitive input, in case order; without such inputs, the case of the token taken first.</summary>
         Private Function candidateCases(ByVal trans As PNMLTransition) As List(Of PNMLCase)
             Dim inputs As List(Of ArcInfo) = arcsOf(trans).Where(Function(a) a.Consumed > 0).ToList()
             Dim sensitive As List(Of ArcInfo) = inputs.Where(Function(a) a.Place.IsCaseSensitive).ToList()
@@ -512,7 +512,7 @@ Namespace PNMLTokenGame
             Return job.EndTime <= Now
         End Function
 
-        ''' <summary>Ends job: its case's tokens go to the output places (only into choice among an XOR's outputs).</summary>
+        ''' <summary>Ends job: tokens of its case go to the output places; an XOR with a choice produces only into choice (the first of its outputs when choice is Nothing).</summary>
         Private Sub produce(ByVal job As PNMLJob, ByVal choice As PNMLRefOrPlace)
             Dim moved As New PNMLTokens With {.Action = _action}
             Dim arcs As List(Of ArcInfo) = arcsOf(job.Transition)
@@ -658,7 +658,7 @@ Namespace PNMLTokenGame
                 If Not trans.IsEmitter Then
                     If hf.CaseNumber < 1 OrElse hf.CaseNumber > State.Cases.Count Then Return Nothing
                     tokenCase = State.Cases(hf.CaseNumber - 1)
-                    If Not startableCases(trans).Contains(tokenCase) Then Return Nothing
+                    If planFor(trans, tokenCase) Is Nothing Then Return Nothing
                 End If
                 Return done(consume(trans, tokenCase, freeActor(trans, Nothing)))
             End If
@@ -682,7 +682,7 @@ Namespace PNMLTokenGame
         End Function
         ''' <summary>A page's subnet can produce.</summary>
         Public Function CanProduce(ByVal net As PNMLNet) As Boolean
-            Return net.AllNets().Cast(Of PNMLNet)().Any(Function(n) n.trans.Any(Function(t) CanProduceAsAnd(t)) OrElse
+            Return net.AllNetList().Any(Function(n) n.trans.Any(Function(t) CanProduceAsAnd(t)) OrElse
                                                                        DisambiguatingPlaces(n).domain.Any())
         End Function
         ''' <summary>trans is enabled.</summary>
@@ -692,7 +692,7 @@ Namespace PNMLTokenGame
         End Function
         ''' <summary>A page's subnet has something enabled.</summary>
         Public Function CanConsume(ByVal net As PNMLNet) As Boolean
-            Return net.AllNets().Cast(Of PNMLNet)().Any(Function(n) n.trans.Any(Function(t) CanConsume(t)))
+            Return net.AllNetList().Any(Function(n) n.trans.Any(Function(t) CanConsume(t)))
         End Function
     End Class
 

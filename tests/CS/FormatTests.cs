@@ -15,17 +15,24 @@ namespace Tests.CS
         static Control[] All(Control c) => c.Controls.Cast<Control>().SelectMany(x => new[] { x }.Concat(All(x))).ToArray();
 
         /// <summary>Answers the next modal dialog as a user does: a file dialog gets a name, a file type
-        /// (when given) and its OK button; a message box is closed and its caption handed to seen.</summary>
-        static void Answer(string fileName, string fileType, Action<string> seen = null)
+        /// (when given) and its OK button; a message box is closed and its caption handed to seen.
+        /// A dialog still open a second after its answer is answered again (a busy machine may show it
+        /// late). Dispose ends the answering.</summary>
+        static IDisposable Answer(string fileName, string fileType, Action<string> seen = null)
         {
             var timer = new Timer { Interval = 100 };
+            Form answered = null;
+            int waited = 0;
             timer.Tick += (s, e) =>
             {
                 // A message box is the modal form without a file name box.
                 Form dialog = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible && f.Modal
                     && (seen == null) == All(f).OfType<ComboBox>().Any());
                 if (dialog == null) return;
-                timer.Dispose();
+                // Give an answered dialog a second to close before answering it again.
+                if (dialog == answered && ++waited < 10) return;
+                answered = dialog;
+                waited = 0;
                 if (seen != null) { seen(dialog.Text); dialog.Close(); return; }
                 var combos = All(dialog).OfType<ComboBox>().ToArray();
                 if (fileType != null)
@@ -37,11 +44,14 @@ namespace Tests.CS
                 All(dialog).OfType<Button>().Single(b => b.Text == "Open" || b.Text == "Save").PerformClick();
             };
             timer.Start();
+            return timer;
         }
 
-        static string NewDir()
+        /// <summary>An empty scratch folder.</summary>
+        static string NewDir(string name)
         {
-            string dir = Path.Combine(Path.GetTempPath(), "fmt-" + Guid.NewGuid().ToString("N"));
+            string dir = Path.Combine(Path.GetTempPath(), "fmt-tests", name);
+            if (Directory.Exists(dir)) Directory.Delete(dir, true);
             Directory.CreateDirectory(dir);
             return dir;
         }
@@ -55,22 +65,20 @@ namespace Tests.CS
             finally { Directory.Move(dir + ".hidden", dir); }
         }
 
-        /// <summary>Calls the exporter's processors as a host does: Save with the net in view.</summary>
-        class Exporter : YasFormsPlus.PNMLImageExporter
+        /// <summary>Exports as a host does: Save with the net in view, the user picking path and file type.</summary>
+        static bool SaveAs(PNMLNet net, string path, string fileType)
         {
-            public bool SaveAs(PNMLNet net, string path, string fileType)
-            {
-                Answer(path, fileType);
-                return Save(net.ContentAsSelection, false);
-            }
+            using (Answer(path, fileType))
+                return new YasFormsPlus.PNMLImageExporter().Save(net.ContentAsSelection, false);
         }
 
         [Fact]
         public void BpmnFileImportsAsTransitionsPlacesAndXor()
         {
             string path = TestFiles.DataFile("fmt-order.bpmn");
-            Answer(path, null);
-            PNMLDocument doc = new YasFormsPlus.PNMLImporter().Open(path, false, false);
+            PNMLDocument doc;
+            using (Answer(path, null))
+                doc = new YasFormsPlus.PNMLImporter().Open(path, false, false);
 
             Assert.Equal(new[] { "start", "check", "ok", "ship", "end" }, doc.AllTransitions.Select(t => t.Id));
             Assert.Equal(new[] { "ok" }, doc.AllTransitions.Where(t => t.IsXor).Select(t => t.Id));
@@ -97,8 +105,8 @@ namespace Tests.CS
         public void ImageExporterWritesEpsOfTheView()
         {
             PNMLDocument doc = PNMLIO.PNMLIO.ImportFile(TestFiles.DataFile("fmt-nested.pnml"));
-            string path = Path.Combine(NewDir(), "view.eps");
-            Assert.True(new Exporter().SaveAs(doc, path, "Encapsulated PostScript (color) (*.eps)"));
+            string path = Path.Combine(NewDir("eps"), "view.eps");
+            Assert.True(SaveAs(doc, path, "Encapsulated PostScript (color) (*.eps)"));
 
             var size = PNMLImaging.Imager.BitmapWithNet(doc, false, 1f).Size;
             string[] lines = File.ReadAllLines(path);
@@ -117,8 +125,8 @@ namespace Tests.CS
             foreach (var (type, ns) in new[] { ("Visio 2002 document (*.vdx)", "urn:schemas-microsoft-com:office:visio"),
                                                ("Visio 2003 document (*.vdx)", "http://schemas.microsoft.com/visio/2003/core") })
             {
-                string path = Path.Combine(NewDir(), "view.vdx");
-                Assert.True(new Exporter().SaveAs(doc.NetByID("sub"), path, type));
+                string path = Path.Combine(NewDir("vdx"), "view.vdx");
+                Assert.True(SaveAs(doc.NetByID("sub"), path, type));
 
                 XElement root = XDocument.Load(path).Root;
                 XNamespace v = ns;
@@ -142,13 +150,13 @@ namespace Tests.CS
         public void MissingOrInvalidVisioTemplateIsReportedNotThrown()
         {
             PNMLDocument doc = PNMLIO.PNMLIO.ImportFile(TestFiles.DataFile("fmt-nested.pnml"));
-            string path = Path.Combine(NewDir(), "view.vdx");
+            string path = Path.Combine(NewDir("missing"), "view.vdx");
             string caption = null;
             WithoutInstalled("Visio", () =>
             {
                 // The save dialog first, then the component's own message box.
-                Answer(null, null, c => caption = c);
-                Assert.False(new Exporter().SaveAs(doc, path, "Visio 2003 document (*.vdx)"));
+                using (Answer(null, null, c => caption = c))
+                    Assert.False(SaveAs(doc, path, "Visio 2003 document (*.vdx)"));
             });
             Assert.Equal("Error", caption);
             Assert.False(File.Exists(path));

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.ComponentModel;
 using System.Drawing;
 using System.IO;
 using System.Linq;
@@ -12,59 +11,67 @@ using YasFormsPlus.UserControls;
 
 namespace Tests.CS
 {
-    /// <summary>Drives controls and the next file dialog as a user does.</summary>
-    internal static class User
-    {
-        public static Control[] All(Control c) => c.Controls.Cast<Control>().SelectMany(x => new[] { x }.Concat(All(x))).ToArray();
-
-        /// <summary>When the next modal file dialog shows: types the name (unless null), picks the file type
-        /// (unless null) and presses Save or Open; with cancel, presses Cancel.</summary>
-        public static void AnswerFileDialog(string fileName, string fileType, bool cancel = false)
-        {
-            var timer = new Timer { Interval = 100 };
-            timer.Tick += (s, e) =>
-            {
-                Form dialog = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible && f.Modal);
-                if (dialog == null) return;
-                timer.Stop();
-                timer.Dispose();
-                var controls = All(dialog);
-                var buttons = controls.OfType<Button>();
-                var combos = controls.OfType<ComboBox>().ToArray();
-                if (fileType != null)
-                {
-                    ComboBox types = combos.Single(c => c.Items.Cast<object>().Any(i => i.ToString().Contains("(*.")));
-                    types.SelectedIndex = types.Items.Cast<object>().Select(i => i.ToString()).ToList().IndexOf(fileType);
-                }
-                if (fileName != null)
-                    combos.Single(c => c.DropDownStyle == ComboBoxStyle.DropDown).Text = fileName;
-                buttons.Single(b => cancel ? b.Text == "Cancel" : b.Text == "Save" || b.Text == "Open").PerformClick();
-            };
-            timer.Start();
-        }
-
-        /// <summary>Types a new label into the node's open label editor and ends the edit with it.</summary>
-        public static void TypeLabel(TreeNode node, string label)
-        {
-            Assert.True(node.IsEditing);
-            node.TreeView.Controls.OfType<TextBox>().Single().Text = label;
-            node.EndEdit(false);
-        }
-
-        /// <summary>The tree below the node as text: "Name(Child,Child(...))".</summary>
-        public static string Shape(TreeNode n) =>
-            n.Text + (n.Nodes.Count == 0 ? "" : "(" + string.Join(",", n.Nodes.Cast<TreeNode>().Select(Shape)) + ")");
-
-        public static TreeNode Find(TreeView tv, string text) =>
-            Flatten(tv.Nodes).Single(n => n.Text == text);
-
-        static IEnumerable<TreeNode> Flatten(TreeNodeCollection nodes) =>
-            nodes.Cast<TreeNode>().SelectMany(n => new[] { n }.Concat(Flatten(n.Nodes)));
-    }
-
-    /// <summary>Jobs 20, 21, 23, 25 and 26: the C# part's importer, LoLA exporter, trees and property editor.</summary>
+    /// <summary>Jobs 20, 21, 23, 25 and 26 (Mono): the C# part's importer, LoLA exporter, trees and property editor.</summary>
     public class PlusTests
     {
+        /// <summary>Drives controls and the next file dialog as a user does.</summary>
+        static class User
+        {
+            public static Control[] All(Control c) => c.Controls.Cast<Control>().SelectMany(x => new[] { x }.Concat(All(x))).ToArray();
+
+            /// <summary>When a modal form that is not open yet shows, acts on its controls.</summary>
+            static void OnNextModal(Action<Control[]> act)
+            {
+                var open = Application.OpenForms.Cast<Form>().ToList();
+                var timer = new Timer { Interval = 100 };
+                timer.Tick += (s, e) =>
+                {
+                    Form form = Application.OpenForms.Cast<Form>().LastOrDefault(f => f.Visible && f.Modal && !open.Contains(f));
+                    if (form == null) return;
+                    timer.Stop();
+                    timer.Dispose();
+                    act(All(form));
+                };
+                timer.Start();
+            }
+
+            /// <summary>When the next file dialog shows: types the name (unless null), picks the file type (unless
+            /// null) and presses Save or Open, and OK when asked to overwrite; with cancel, presses Cancel.</summary>
+            public static void AnswerFileDialog(string fileName, string fileType, bool cancel = false, bool overwrite = false) =>
+                OnNextModal(controls =>
+                {
+                    var combos = controls.OfType<ComboBox>().ToArray();
+                    if (fileType != null)
+                    {
+                        ComboBox types = combos.Single(c => c.Items.Cast<object>().Any(i => i.ToString().Contains("(*.")));
+                        types.SelectedIndex = types.Items.Cast<object>().Select(i => i.ToString()).ToList().IndexOf(fileType);
+                    }
+                    if (fileName != null)
+                        combos.Single(c => c.DropDownStyle == ComboBoxStyle.DropDown).Text = fileName;
+                    if (overwrite)
+                        OnNextModal(box => box.OfType<Button>().Single(b => b.Text == "OK").PerformClick());
+                    controls.OfType<Button>().Single(b => cancel ? b.Text == "Cancel" : b.Text == "Save" || b.Text == "Open").PerformClick();
+                });
+
+            /// <summary>Types a new label into the node's open label editor and ends the edit with it.</summary>
+            public static void TypeLabel(TreeNode node, string label)
+            {
+                Assert.True(node.IsEditing);
+                node.TreeView.Controls.OfType<TextBox>().Single().Text = label;
+                node.EndEdit(false);
+            }
+
+            /// <summary>The tree below the node as text: "Name(Child,Child(...))".</summary>
+            public static string Shape(TreeNode n) =>
+                n.Text + (n.Nodes.Count == 0 ? "" : "(" + string.Join(",", n.Nodes.Cast<TreeNode>().Select(Shape)) + ")");
+
+            public static TreeNode Find(TreeView tv, string text) =>
+                Flatten(tv.Nodes).Single(n => n.Text == text);
+
+            static IEnumerable<TreeNode> Flatten(TreeNodeCollection nodes) =>
+                nodes.Cast<TreeNode>().SelectMany(n => new[] { n }.Concat(Flatten(n.Nodes)));
+        }
+
         static PNMLDocument TestNet() => PNMLIO.PNMLIO.ImportFile(TestFiles.DataFile("plus-net.pnml"));
 
         /// <summary>All nets flattened: places with their tokens, transitions, arcs between place and
@@ -94,8 +101,10 @@ namespace Tests.CS
         {
             var importer = new YasFormsPlus.PNMLImporter();
             // The first call always shows the dialog, prefilled with the name: the user presses Open.
+            string lolaPath = TestFiles.DataFile("plus-net.lola");
+            Assert.True(File.Exists(lolaPath)); // else the dialog would wait on its own "does not exist" box
             User.AnswerFileDialog(null, null);
-            PNMLDocument lola = importer.Open(TestFiles.DataFile("plus-net.lola"), false, false);
+            PNMLDocument lola = importer.Open(lolaPath, false, false);
             Assert.Equal(new[] { "go->done 0/1", "place done 0", "place start 1", "start->go 1/0", "transition go" }, Flat(lola));
 
             string pnmlPath = TestFiles.DataFile("plus-net.pnml");
@@ -111,7 +120,9 @@ namespace Tests.CS
             var exporter = new PNMLExporter();
             string path = Path.Combine(Path.GetTempPath(), "plus-export-" + Guid.NewGuid().ToString("N"));
             // The whole document is written, also when a subnet is shown; the dialog adds the entry's extension.
-            User.AnswerFileDialog(path, "LoLA net (*.lola)");
+            // An older, longer file is overwritten as a whole.
+            File.WriteAllText(path + ".lola", "{ an older export }" + new string(' ', 2000) + "PLACE old;");
+            User.AnswerFileDialog(path, "LoLA net (*.lola)", overwrite: true);
             Assert.True(exporter.Save(new PNMLSelection(doc.NetByID("A"))));
             PNMLDocument back;
             using (var reader = new StreamReader(path + ".lola"))
@@ -155,6 +166,35 @@ namespace Tests.CS
                 Assert.Equal(Color.Red, gamma.ForeColor);
                 Assert.Equal(Color.Black, User.Find(tv, "Beta").ForeColor);
             }
+        }
+
+        class DraggableNetTreeView : YasFormsPlus.NetTreeView
+        {
+            public void Drag(TreeNode node) => OnItemDrag(new ItemDragEventArgs(MouseButtons.Left, node));
+        }
+
+        [Fact]
+        public void DraggingAPagePutsItsNetAsPnml()
+        {
+            PNMLDocument doc = TestNet();
+            using (var form = new Form())
+            {
+                var tree = new DraggableNetTreeView();
+                form.Controls.Add(tree);
+                form.Show();
+                var dragged = new List<IPNMLNet>();
+                // A converter giving null puts nothing on a drag, so no drag loop starts here.
+                tree.SetDocumentConverter(net => { dragged.Add(net); return null; });
+                tree.SetNet(doc);
+                tree.Drag(User.Find(tree, "Alpha"));
+                tree.Drag(User.Find(tree, "Top"));
+                Assert.Equal(new IPNMLNet[] { doc.NetByID("A"), doc }, dragged);
+            }
+            // What the default converter puts on the drag: the net's content, pages with their subnets.
+            var data = YasFormsLite.CopyPaste.PNMLDataObject(doc.ContentAsSelection.AsDocument);
+            PNMLDocument copy = YasFormsLite.CopyPaste.PNMLDocFromDataObject(data);
+            string Ids(PNMLDocument d) => string.Join(" ", d.AllNets().SelectMany(n => n.Nodes).Select(n => n.Id));
+            Assert.Equal(Ids(doc), Ids(copy));
         }
 
         [Fact]

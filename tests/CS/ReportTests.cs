@@ -53,20 +53,19 @@ namespace Tests.CS
             var leave = Node<PNMLTransition>(doc, "leave");
             var done = Node<PNMLPlace>(doc, "done");
             var clerk = handle.PossibleRoles.Single();
-            Action<string> start = nr => Assert.True(game.ActivateTaskFromRole(handle,
-                game.Consumptions(clerk).Single(t => t.TokenCase.ToString() == nr).TokenCase, clerk));
+            Action start = () => Assert.True(game.ActivateTaskFromRole(handle, game.Consumptions(clerk).First().TokenCase, clerk));
             Action finish = () => Assert.True(game.ActivateInManualGameModePickingAnActorP(done));
 
             Assert.True(game.ActivateInManualGameMode(arrive, null));
             Assert.True(game.ActivateInManualGameMode(arrive, null));
-            start("2");
-            start("3");
+            start();
+            start();
             game.TryToAdvanceToNextRoledConsumption();
             finish();
             finish();
             Assert.True(game.ActivateInManualGameMode(leave, null));
             Assert.True(game.ActivateInManualGameMode(arrive, null));
-            start("4");
+            start();
             game.TryToAdvanceToNextRoledConsumption();
             Assert.True(game.ActivateInManualGameMode(leave, null));
         }

@@ -96,7 +96,7 @@ Public Class ComponentTests
         saver = New PNMLSaver()
         Using driver As New DialogDriver(DialogDriver.FileName(multi))
             Assert.True(saver.Save(doc.ContentAsSelection))
-            Assert.Equal({"Save As"}, driver.Titles)
+            Assert.Equal({"Save As ..."}, driver.Titles)
         End Using
         Assert.Equal(multi, doc.FilePath)
         Assert.Equal(2, Regex.Matches(File.ReadAllText(multi), "<net\b").Count)
@@ -248,8 +248,17 @@ Friend NotInheritable Class DialogDriver
         If current IsNot Nothing AndAlso current.Visible Then Return
         current = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.Modal)
         If current Is Nothing Then Return
+        ' A file dialog shows the same window each time: forget it once it hides.
+        AddHandler current.VisibleChanged, AddressOf hidden
         Titles.Add(current.Text)
         If answers.Count > 0 Then answers.Dequeue()(current) Else Cancel(current)
+    End Sub
+
+    Private Sub hidden(ByVal sender As Object, ByVal e As EventArgs)
+        Dim f As Form = CType(sender, Form)
+        If f.Visible Then Return
+        RemoveHandler f.VisibleChanged, AddressOf hidden
+        If f Is current Then current = Nothing
     End Sub
 
     Private Shared Function controls(ByVal c As Control) As IEnumerable(Of Control)

@@ -26,6 +26,18 @@ Public Class DrawingTests
         Return c.R < 128 AndAlso c.G < 128 AndAlso c.B < 128
     End Function
 
+    ''' <summary>Whether a pixel within one pixel of the one that shows (x, y) is dark.</summary>
+    Private Shared Function NearDark(bmp As Bitmap, box As Rectangle, scale As Single, x As Single, y As Single) As Boolean
+        Dim px = CInt((x - box.Left) * scale), py = CInt((y - box.Top) * scale)
+        For dx = -1 To 1
+            For dy = -1 To 1
+                Dim c = bmp.GetPixel(px + dx, py + dy)
+                If CInt(c.R) + c.G + c.B < 3 * 128 Then Return True
+            Next
+        Next
+        Return False
+    End Function
+
     Private Shared Sub AssertRgb(expected As Color, actual As Color)
         Assert.Equal(expected.ToArgb(), actual.ToArgb())
     End Sub
@@ -62,7 +74,14 @@ Public Class DrawingTests
         Dim petri = Imager.BitmapWithNet(net, False, 1)
         Assert.Equal(petri.Size, uml.Size)
         Assert.True(IsDark(At(uml, box, 1, 140, 120)))                      ' fork bar
-        AssertRgb(Color.FromArgb(246, 125, 0), At(uml, box, 1, 320, 170))   ' decision diamond
+        ' the bars stand across the flow, 30 long: the fork's outgoing arcs leave its right side at
+        ' y = 120 -+ 7.5 towards pa (220, 60) and pb (220, 180), the join's incoming arcs reach its
+        ' left side in the same order, so that no arcs cross
+        Assert.True(NearDark(uml, box, 1, 150.25F, 107.25F))
+        Assert.True(NearDark(uml, box, 1, 150.25F, 132.75F))
+        Assert.True(NearDark(uml, box, 1, 489.75F, 107.25F))
+        Assert.True(NearDark(uml, box, 1, 489.75F, 132.75F))
+        AssertRgb(Color.FromArgb(246, 125, 0), At(uml, box, 1, 300, 182))   ' decision diamond
         AssertRgb(Color.FromArgb(153, 204, 0), At(uml, box, 1, 290, 60))    ' block
         Dim differs = False
         For x = 0 To uml.Width - 1 Step 3
@@ -113,6 +132,10 @@ Public Class DrawingTests
             AssertRgb(Color.White, At(Imager.BitmapWithNet(net, False, 1), box, 1, 160, 180))
             Dim painter As New visitEPNMLAndDrawPetrinet(New GdiPlusCanvas())
             Assert.Empty(painter.VisibleElements(net.ContentAsSelection, New Point(160, 180)))
+            ' with splines, a3 is hit along the curve through its support point (310, 130)
+            Features.DrawArcsAsSplines.Value = True
+            Assert.NotEqual(-1, painter.VisibleSegment(Arc(net, "a3"), New Point(310, 127)))
+            Assert.Equal(-1, painter.VisibleSegment(Arc(net, "a3"), New Point(310, 95)))
 
             Assert.Equal("Start", p1.NameToDisplay())
             Features.DrawIdentifiers.Value = True
@@ -121,6 +144,7 @@ Public Class DrawingTests
             Assert.Equal("(p1)", Features.NameToDisplay(p1))
         Finally
             Features.DrawStores.Value = True
+            Features.DrawArcsAsSplines.Value = False
             Features.DrawIdentifiers.Value = False
             Features.DrawAssignedNames.Value = True
         End Try

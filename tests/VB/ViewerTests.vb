@@ -20,9 +20,10 @@ Public Class ViewerTests
         Dim net = PNMLIO.PNMLIO.ImportFile(DataFile("draw-petri.pnml"))
         Dim green = Color.FromArgb(153, 204, 0).ToArgb(), yellow = Color.Yellow.ToArgb()
         Using form As New Form()
-            form.ClientSize = New Size(660, 420)
+            form.ClientSize = New Size(420, 260)
             Dim viewer As New YasFormsLite.UserControls.DiagramViewer()
-            viewer.Bounds = New Rectangle(0, 0, 640, 400)
+            viewer.Bounds = New Rectangle(0, 0, 400, 240)
+            viewer.SelectionColor = Color.Blue
             form.Controls.Add(viewer)
             form.Show()
             Application.DoEvents()
@@ -33,19 +34,21 @@ Public Class ViewerTests
             Assert.Equal(green, At(bmp, viewer, 160, 80))
             Assert.Equal(yellow, At(bmp, viewer, 260, 80))
 
+            ' at scale 2 they are 200 pixels apart
             viewer.DiagramScale = New PointF(2, 2)
-            viewer.LeftTopAsPnml = PointF.Empty
             bmp = Render(viewer)
-            Assert.Equal(green, bmp.GetPixel(320, 160).ToArgb())
-            Assert.Equal(yellow, bmp.GetPixel(520, 160).ToArgb())
+            Assert.Equal(New PointF(2, 2), viewer.DiagramScale)
+            Assert.Equal(green, At(bmp, viewer, 160, 80))
+            Assert.Equal(yellow, At(bmp, viewer, 260, 80))
 
+            viewer.DiagramScale = New PointF(1, 1)
             Dim changes = 0
             AddHandler viewer.NetChanged, Sub() changes += 1
             viewer.TryFocus("sub")
             Assert.Equal(1, changes)
-            ' the subnet's transition ts at (100, 60); t1's place is empty now
+            ' the subnet's transition ts (an emitter) at (100, 60); where t1 was is empty now
             bmp = Render(viewer)
-            Assert.Equal(green, At(bmp, viewer, 100, 60))
+            Assert.Equal(yellow, At(bmp, viewer, 110, 68))
             Assert.NotEqual(green, At(bmp, viewer, 160, 80))
         End Using
     End Sub
