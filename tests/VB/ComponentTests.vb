@@ -9,16 +9,15 @@ Imports YasFormsLite
 ''' dialogs answered by a DialogDriver as a user would answer them.
 ''' </summary>
 Public Class ComponentTests
-    Implements IDisposable
 
-    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "files-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "files-tests")
 
     Public Sub New()
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
         Directory.CreateDirectory(dir)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(dir, True)
+        ' Mono's file dialog starts in the folder of its last file, else in ~/Desktop, and refuses
+        ' to save while the folder it shows does not exist.
+        Directory.CreateDirectory(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "Desktop"))
     End Sub
 
     Private Function openTwoNets() As PNMLDocument
@@ -236,6 +235,7 @@ Friend NotInheritable Class DialogDriver
     Private ReadOnly timer As New Timer With {.Interval = 100}
     Private ReadOnly answers As Queue(Of Action(Of Form))
     Private current As Form
+    Private waited As Integer
     Public ReadOnly Titles As New List(Of String)
 
     Public Sub New(ByVal ParamArray answers() As Action(Of Form))
@@ -245,13 +245,33 @@ Friend NotInheritable Class DialogDriver
     End Sub
 
     Private Sub tick(ByVal sender As Object, ByVal e As EventArgs)
-        If current IsNot Nothing AndAlso current.Visible Then Return
-        current = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.Modal)
-        If current Is Nothing Then Return
+        Dim shown = Application.OpenForms.Cast(Of Form)().Where(Function(w) w.Visible AndAlso w.Modal).ToList()
+        ' A box over a dialog is the dialog's own complaint (Mono's file dialog complains of a
+        ' missing folder): the user clicks it away.
+        If shown.Count > 1 Then Accept(shown.Last())
+        If shown.Count <> 1 Then Return
+        If shown(0) Is current Then
+            ' A dialog that stays up long after its answer is stuck: give up on it.
+            waited += 1
+            If waited = 50 Then Titles.Add("stuck") : Cancel(current)
+            Return
+        End If
+        current = shown(0)
+        waited = 0
         ' A file dialog shows the same window each time: forget it once it hides.
         AddHandler current.VisibleChanged, AddressOf hidden
         Titles.Add(current.Text)
-        If answers.Count > 0 Then answers.Dequeue()(current) Else Cancel(current)
+        Dim answer As Action(Of Form) = If(answers.Count > 0, answers.Dequeue(), AddressOf Cancel)
+        Dim f As Form = current
+        ' Answered after this tick, so that the timer ticks on while the answer runs.
+        f.BeginInvoke(New MethodInvoker(Sub()
+                                            Try
+                                                answer(f)
+                                            Catch ex As Exception
+                                                Titles.Add(ex.Message)
+                                                Cancel(f)
+                                            End Try
+                                        End Sub))
     End Sub
 
     Private Sub hidden(ByVal sender As Object, ByVal e As EventArgs)
@@ -276,7 +296,7 @@ Friend NotInheritable Class DialogDriver
     End Function
 
     Public Shared Sub Accept(ByVal f As Form)
-        CType(f.AcceptButton, Button).PerformClick()
+        If f.AcceptButton IsNot Nothing Then CType(f.AcceptButton, Button).PerformClick() Else f.Close()
     End Sub
 
     Public Shared Sub Cancel(ByVal f As Form)
