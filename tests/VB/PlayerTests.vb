@@ -49,6 +49,23 @@ Public Class PlayerTests
     End Sub
 
     <Fact>
+    Public Sub HostCallsMoveTheClockOrEndTheRunningJobs()
+        Dim doc As PNMLDocument = PNMLIO.PNMLIO.ImportFile(DataFile("game-timed.pnml"))
+        Dim p As DiagramManualPlayer = Player(doc)
+        Click(p, doc, "tt")
+        p.UpdateForWE()      ' on request the clock moves to the job's end, though t could still fire
+        Click(p, doc, "tt")
+        Assert.Equal({0, 1}, {Held(doc, "tt"), Marking(doc, "q2")(0)})
+
+        Dim other As PNMLDocument = PNMLIO.PNMLIO.ImportFile(DataFile("game-timed.pnml"))
+        Dim q As DiagramManualPlayer = Player(other)
+        q.ReleaseAllJobs()   ' nothing played yet: nothing to force
+        Click(q, other, "tt")
+        q.ReleaseAllJobs()
+        Assert.Equal({0, 1}, {Held(other, "tt"), Marking(other, "q2")(0)})
+    End Sub
+
+    <Fact>
     Public Sub ClicksFireUndoAndRedoRestoreTheMarkings()
         Dim doc As PNMLDocument = PNMLIO.PNMLIO.ImportFile(DataFile("game-timed.pnml"))
         Dim p As DiagramManualPlayer = Player(doc)
