@@ -970,11 +970,6 @@ Namespace PNML
                 Return _state
             End Get
         End Property
-        ''' <summary>Forgets the game state; the next GameState starts from the initial markings.</summary>
-        Friend Sub ResetGameState()
-            _state = Nothing
-        End Sub
-
         ''' <summary>Copies the roles into this document, recording each copy in map.</summary>
         Friend Sub CopyRoles(ByVal from As PNMLDocument, ByVal map As Dictionary(Of PNMLObject, PNMLObject))
             For Each r As PNMLRole In from._roles
