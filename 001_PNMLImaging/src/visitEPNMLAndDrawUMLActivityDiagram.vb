@@ -105,7 +105,8 @@ Partial Public Class visitEPNMLAndDrawUMLActivityDiagram : Inherits visitEPNMLAn
   ''' at maxBlockSize and NodeSize returns it once it is non-empty.
   ''' </summary>
   Public Overrides Sub visitNet(ByVal net As PNMLNet)
-    ' Precompute size of largest Transition/Page node:
+    ' Precompute size of largest Transition/Page node, of this net alone:
+    maxBlockSize = Nothing
     Dim size As Size
     For Each trans As PNMLTransition In net.trans
       size = blockSize(trans)

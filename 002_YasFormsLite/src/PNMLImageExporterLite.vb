@@ -47,7 +47,7 @@ Public Class PNMLImageExporterLite
         '
         'sfdExport
         '
-        Me.sfdExport.Filter = "Windows bitmap (*.bmp)|*.bmp|Enhanced Metafile (*.emf)|*emf|Encapsulated PostScr" + _
+        Me.sfdExport.Filter = "Windows bitmap (*.bmp)|*.bmp|Enhanced Metafile (*.emf)|*.emf|Encapsulated PostScr" + _
             "ipt (color) (*.eps)|*.eps|Encapsulated PostScript  (b/w) (*.eps)|*.eps|GIF image" + _
             " (*.gif)|*.gif|JPEG image (*.jpeg,*.jpg)|*.jpeg;*.jpg|PNG image (*.png)|*.png|TIF" + _
             "F image (*.tiff,*.tif)|*.tiff;*.tif|Visio 2002 document (*.vdx)|*.vdx|Visio 2003" + _

@@ -153,6 +153,7 @@ Public Class PNMLPrinter
 
   Public Sub Preview(ByVal sel As PNML.IPNMLSelectionRO)
     selection = sel
+    determinePagesToPrint()
     If Not Me.printerSettingsFoundValid Then
       MessageBox.Show("No printer is set ... cannot continue.")
       Return
@@ -188,6 +189,8 @@ Public Class PNMLPrinter
     ' A 640x480 box gives a paper named "640x480 pixels". PaperSize takes hundredths of an inch,
     ' so this is 6.4 by 4.8 inches.
     e.PageSettings.PaperSize = New System.Drawing.Printing.PaperSize(sizeNet.Width & "x" & sizeNet.Height & " pixels", sizeNet.Width, sizeNet.Height)
+    ' Paper fitted to the diagram takes no margins.
+    e.PageSettings.Margins = New System.Drawing.Printing.Margins(0, 0, 0, 0)
   End Sub
 
   Private Sub prDoc_PrintPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs) Handles prDoc.PrintPage
@@ -237,8 +240,9 @@ Public Class PNMLPrinter
   End Sub
 
   Private Sub prDoc_BeginPrint(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintEventArgs) Handles prDoc.BeginPrint
-    ' Recomputed for every job, so preview and print each start again from the first net.
-    determinePagesToPrint()
+    ' A fresh enumerator for every job, so preview and print each start again from the first net;
+    ' the page range stays as the dialog left it.
+    prNetsToPrintEnumerator = selection.Net.Document.AllNets().GetEnumerator()
     If (prDoc.PrinterSettings.PrintRange = System.Drawing.Printing.PrintRange.Selection) Then
       prDoc.DocumentName = "selection"
     Else

@@ -192,14 +192,13 @@ Public Class ComponentTests
         Assert.Null(paster.Copied())
     End Sub
 
-    <Fact>
-    Public Sub PrinterPrintsOnePagePerNetToThePdfPrinter()
-        Dim doc = openTwoNets()
+    ''' <summary>Prints doc, the print dialog answered by answer; per page of the PDF that the PDF printer writes, whether anything is drawn on it.</summary>
+    Private Shared Function printedPages(ByVal doc As PNMLDocument, ByVal answer As Action(Of Form)) As Boolean()
         Dim pdfDir As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
         Dim before As New HashSet(Of String)(If(Directory.Exists(pdfDir), Directory.GetFiles(pdfDir), New String() {}))
         Dim printer As New PNMLPrinter()
         Assert.True(printer.CanPrint(doc.ContentAsSelection))
-        Using driver As New DialogDriver(AddressOf DialogDriver.Accept)
+        Using driver As New DialogDriver(answer)
             printer.Print(doc.ContentAsSelection)
             Assert.Equal({"Print"}, driver.Titles)
         End Using
@@ -211,7 +210,26 @@ Public Class ComponentTests
             If Directory.Exists(pdfDir) Then pdf = Directory.GetFiles(pdfDir, "*.pdf").FirstOrDefault(Function(f) Not before.Contains(f) AndAlso File.ReadAllText(f).Contains("%%EOF"))
         End While
         Assert.NotNull(pdf)
-        Assert.Equal(2, Regex.Matches(File.ReadAllText(pdf), "/Type\s*/Page\b(?!s)").Count)
+        ' The pages' contents are the deflated streams that start with "q", in page order; a blank page only saves
+        ' and restores the graphics state.
+        Dim latin1 As Encoding = Encoding.GetEncoding("ISO-8859-1")
+        Dim pages As New List(Of Boolean)
+        For Each m As Match In Regex.Matches(File.ReadAllText(pdf, latin1), "/FlateDecode\s*>>\s*stream\r?\n(.*?)endstream", RegexOptions.Singleline)
+            Using z As New Compression.DeflateStream(New MemoryStream(latin1.GetBytes(m.Groups(1).Value), 2, m.Groups(1).Length - 2), Compression.CompressionMode.Decompress),
+                  reader As New StreamReader(z, latin1)
+                Dim content As String = reader.ReadToEnd()
+                If content.StartsWith("q") Then pages.Add(content.Contains(" m" & vbLf))
+            End Using
+        Next
+        Return pages.ToArray()
+    End Function
+
+    <Fact>
+    Public Sub PrinterPrintsOnePagePerNetToThePdfPrinter()
+        Dim doc = openTwoNets()
+        Assert.Equal({True, True}, printedPages(doc, AddressOf DialogDriver.Accept))
+        ' pages 2 to 2: the first net's page stays blank
+        Assert.Equal({False, True}, printedPages(doc, DialogDriver.Pages(2, 2)))
     End Sub
 
     <Fact>
@@ -291,6 +309,18 @@ Friend NotInheritable Class DialogDriver
                    Dim boxes = controls(f).Where(Function(c) c.GetType() Is GetType(ComboBox)).Cast(Of ComboBox)().ToList()
                    If filterIndex > 0 Then boxes.First(Function(b) b.DropDownStyle = ComboBoxStyle.DropDownList).SelectedIndex = filterIndex - 1
                    boxes.First(Function(b) b.DropDownStyle = ComboBoxStyle.DropDown).Text = path
+                   Accept(f)
+               End Sub
+    End Function
+
+    ''' <summary>Chooses the pages from first to last in a print dialog and accepts.</summary>
+    Public Shared Function Pages(ByVal first As Integer, ByVal last As Integer) As Action(Of Form)
+        Return Sub(f As Form)
+                   Dim all = controls(f).ToList()
+                   all.OfType(Of RadioButton)().First(Function(r) r.Text.Replace("&", "") = "Pages").Checked = True
+                   Dim boxes = all.Where(Function(c) c.GetType() Is GetType(TextBox)).ToList()
+                   boxes(0).Text = CStr(first)
+                   boxes(1).Text = CStr(last)
                    Accept(f)
                End Sub
     End Function

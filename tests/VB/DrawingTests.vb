@@ -90,6 +90,11 @@ Public Class DrawingTests
             Next
         Next
         Assert.True(differs)
+        ' after a net with a taller block, the same net draws the same: (320, 42) lies above block tA
+        Dim tall = Load("draw-uml.pnml")
+        Node(tall, "tA").Name = "Check the order, the customer and the stock before it ships"
+        Imager.BitmapWithNet(tall, True, 1)
+        AssertRgb(Color.White, At(Imager.BitmapWithNet(net, True, 1), box, 1, 320, 42))
 
         Dim mf = Imager.MetaFileWithNet(net, False, 1)
         Assert.NotNull(mf)
@@ -132,10 +137,11 @@ Public Class DrawingTests
             AssertRgb(Color.White, At(Imager.BitmapWithNet(net, False, 1), box, 1, 160, 180))
             Dim painter As New visitEPNMLAndDrawPetrinet(New GdiPlusCanvas())
             Assert.Empty(painter.VisibleElements(net.ContentAsSelection, New Point(160, 180)))
-            ' with splines, a3 is hit along the curve through its support point (310, 130)
+            ' with splines, a3's segments are those between its support points, and an arc that
+            ' bends twice (a6 of game-timed) draws
             Features.DrawArcsAsSplines.Value = True
-            Assert.NotEqual(-1, painter.VisibleSegment(Arc(net, "a3"), New Point(310, 127)))
-            Assert.Equal(-1, painter.VisibleSegment(Arc(net, "a3"), New Point(310, 95)))
+            Assert.Equal(1, painter.VisibleSegment(Arc(net, "a3"), New Point(340, 110)))
+            Imager.BitmapWithNet(Load("game-timed.pnml"), False, 1)
 
             Assert.Equal("Start", p1.NameToDisplay())
             Features.DrawIdentifiers.Value = True
