@@ -18,6 +18,7 @@ Public Module Utilities
             If mi.IsParent Then
                 Dim containingContent As Boolean = CorrectSeparatorVisibility(mi)
                 mi.Visible = containingContent
+                If containingContent Then prevIsVisible = False
                 contained = contained Or containingContent
             ElseIf mi.Text = "-" Then
                 If prevIsVisible Then

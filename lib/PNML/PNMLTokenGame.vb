@@ -826,8 +826,11 @@ Namespace PNMLTokenGame
             End Using
             For Each line As String In lines
                 Dim parts As String() = line.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
-                If parts.Length < 3 Then Continue For
-                Dim hf As New PNMLHalfFiring(parts(0) = "consume", parts(1), CInt(parts(2)), If(parts.Length > 3, parts(3), ""))
+                If parts.Length = 0 Then Continue For
+                ' A malformed line stops the import as a line that does not apply does.
+                Dim caseNumber As Integer
+                If parts.Length < 3 OrElse (parts(0) <> "consume" AndAlso parts(0) <> "produce") OrElse Not Integer.TryParse(parts(2), caseNumber) Then Return
+                Dim hf As New PNMLHalfFiring(parts(0) = "consume", parts(1), caseNumber, If(parts.Length > 3, parts(3), ""))
                 If _undoer IsNot Nothing Then _undoer.ToUndo()
                 If Not _applier(hf) Then
                     If _undoer IsNot Nothing Then _undoer.UntoUndo()

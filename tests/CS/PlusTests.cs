@@ -220,6 +220,12 @@ namespace Tests.CS
                 User.TypeLabel(alpha, "Renamed");
                 Assert.Equal("Renamed", doc.NetByID("A").Name);
                 Assert.Equal("A=Renamed", named.Last());
+
+                // A pattern node's edit renames no net and tells the provider nothing.
+                TreeNode pattern = User.Find(tv, "pattern");
+                tv.SelectedNode = pattern;
+                User.TypeLabel(pattern, "Other");
+                Assert.Equal("A=Renamed", named.Last());
             }
         }
 

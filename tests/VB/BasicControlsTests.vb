@@ -103,6 +103,14 @@ Public Class BasicControlsTests
         Dim shown = m.MenuItems.Cast(Of MenuItem).Select(Function(mi) mi.Visible).ToArray()
         Assert.Equal({False, True, True, False, True, False, False}, shown)
 
+        ' a visible submenu is a visible item before a separator
+        Dim view As New ContextMenu
+        view.MenuItems.Add("View").MenuItems.Add("Zoom")
+        view.MenuItems.Add("-")
+        view.MenuItems.Add("Help")
+        Utilities.CorrectSeparatorVisibility(view)
+        Assert.True(view.MenuItems(1).Visible)
+
         Dim onlySeparators As New ContextMenu
         onlySeparators.MenuItems.Add("-")
         Assert.False(Utilities.CorrectSeparatorVisibility(onlySeparators))

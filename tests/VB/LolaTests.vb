@@ -25,9 +25,10 @@ Public Class LolaTests
         Assert.Throws(Of ObjectDisposedException)(Sub() writer.Write("x")) ' the export closed the writer
         Dim back As PNMLDocument = PNML2Lola.IO.ImportLola(New IO.StringReader(writer.ToString()))
         ' All nets flattened, the reference place r1 stands for pOut, reset and inhibitor arcs (pRes, pInh) left out,
-        ' read/write/biflow arcs give both directions.
+        ' read/write/biflow arcs give both directions, the XOR tX gives one transition for each of its channel outputs.
         Assert.Equal("pIn=2 pMid=0 s=0 pOut=0 pRes=1 pInh=0 pS=0 pI=0" &
-                     " | tA: -pIn*2 +pMid*1 +s*1 | tX: -pMid*1 -s*1 +pMid*2 +pOut*3 +s*1 | tS: -pOut*1 +pS*1", flatNet(back))
+                     " | tA: -pIn*2 +pMid*1 +s*1 | tX_pMid: -pMid*1 -s*1 +pMid*2 +s*1 | tX_pOut: -pMid*1 -s*1 +pOut*3 +s*1" &
+                     " | tS: -pOut*1 +pS*1", flatNet(back))
     End Sub
 
     <Fact>

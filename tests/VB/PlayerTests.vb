@@ -124,6 +124,12 @@ Public Class PlayerTests
         Assert.Equal({1, 1, 0, 0, 1}, Marking(fresh, "p1", "p2", "q1", "q2").Concat({Held(fresh, "tt")}).ToArray())
         q.Apply("undo") ' each replayed half firing is one undo step
         Assert.Equal({1, 0}, {Marking(fresh, "q1")(0), Held(fresh, "tt")})
+        ' a malformed line stops the import, as a line that does not apply does
+        IO.File.WriteAllLines(path, {"consume tt 1", "consume t one", "consume t 1"})
+        AnswerFileDialog(path)
+        q.Apply("import fsq")
+        IO.File.Delete(path)
+        Assert.Equal({1, 1}, {Marking(fresh, "p1")(0), Held(fresh, "tt")})
     End Sub
 
     <Fact>
@@ -151,6 +157,10 @@ Public Class PlayerTests
         Descendants(panel).OfType(Of ListBox)().First().SelectedIndex = 0 ' the user picks clerk's task
         Assert.Equal({0, 1}, Marking(doc, "c", "d"))
         Assert.Equal({": em (new case), xr (case 1)"}, RoleBoxes(panel)) ' the boxes follow the marking
+        ' the next document on the panel needs one box, its clerk's, which has no task yet: no box of the first stays
+        panel.DiagramViewer.Initialize(PNMLIO.PNMLIO.ImportFile(DataFile("report-clinic.pnml")).ContentAsSelection)
+        Application.DoEvents()
+        Assert.Empty(RoleBoxes(panel))
     End Sub
 
     ''' <summary>"role: task, task" for each role box shown.</summary>

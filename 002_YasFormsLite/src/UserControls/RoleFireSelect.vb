@@ -44,17 +44,11 @@ Public Class RoleFireSelect
 
         If mustAddRoleBox Then nrNeededBoxes += 1
 
-        ' Shrinks to the needed count. Each dropped box also removes one RoleFire control from the
+        ' Shrinks to the needed count. Each dropped box also removes its own control from the
         ' panel.
         While _roleBoxes.Count > nrNeededBoxes
+            pnDummy.Controls.Remove(CType(_roleBoxes.Item(_roleBoxes.Count - 1), RoleFire))
             _roleBoxes.RemoveAt(_roleBoxes.Count - 1)
-            For ctrlIndex As Integer = _roleBoxes.Count - 1 To 0 Step -1
-
-                If TypeOf pnDummy.Controls(ctrlIndex) Is RoleFire Then
-                    pnDummy.Controls.RemoveAt(ctrlIndex)
-                    Exit For
-                End If
-            Next ctrlIndex
         End While
 
         ' With no boxes needed, the whole control hides. Layout is still resumed to match

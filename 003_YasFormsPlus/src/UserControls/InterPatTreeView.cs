@@ -311,11 +311,10 @@ namespace YasFormsPlus.UserControls
 					e.Node.EndEdit(false);
 					if (_netNameProvider != null)
 					{
-						// The cast fails for page nodes. Renaming therefore only works on subnet
-						// nodes.
-						IPNMLNet net = (IPNMLNet)e.Node.Tag;
+						// Only a subnet node renames its net; "as" yields null for a pattern node.
+						IPNMLNet net = e.Node.Tag as IPNMLNet;
 						// The host is told only when the name actually changes.
-						if (net.Name != e.Label)
+						if (net != null && net.Name != e.Label)
 						{
 							net.Name = e.Label;
 							_netNameProvider.Invoke(net.Id, e.Label);
