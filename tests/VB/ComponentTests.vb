@@ -131,8 +131,9 @@ Public Class ComponentTests
             Assert.Equal(expected, img.Size)
         End Using
 
+        ' a name typed without extension gets the EMF entry's
         Dim emf As String = Path.Combine(dir, "net.emf")
-        Using driver As New DialogDriver(DialogDriver.FileName(emf, 2))
+        Using driver As New DialogDriver(DialogDriver.FileName(Path.Combine(dir, "net"), 2))
             Assert.True(exporter.Save(doc.ContentAsSelection, False))
             Assert.Equal({"Export current view as image ..."}, driver.Titles)
         End Using
