@@ -202,14 +202,12 @@ Public Class PNMLPrinter
       Return
     Else
       prPageNumber += 1
-      ' Pages are 1-based, one per net. A ToPage of 0 or less means no upper bound. A net
-      ' outside the range is not drawn but still uses a page event.
-      If (prDoc.PrinterSettings.FromPage <= prPageNumber AndAlso (prDoc.PrinterSettings.ToPage <= 0 OrElse prDoc.PrinterSettings.ToPage >= prPageNumber)) Then
-        printNet(prNetsToPrintEnumerator.Current, e)
-      End If
+      ' Pages are 1-based, one per net; BeginPrint has moved on to net FromPage.
+      printNet(prNetsToPrintEnumerator.Current, e)
     End If
-    ' More pages follow as long as another net remains.
-    e.HasMorePages = prNetsToPrintEnumerator.MoveNext()
+    ' More pages follow while the page is below ToPage (0 or less: no upper bound) and another
+    ' net remains.
+    e.HasMorePages = (prDoc.PrinterSettings.ToPage <= 0 OrElse prPageNumber < prDoc.PrinterSettings.ToPage) AndAlso prNetsToPrintEnumerator.MoveNext()
   End Sub
 
   ''' <summary>
@@ -250,8 +248,14 @@ Public Class PNMLPrinter
       If prDoc.DocumentName = "" Then
         prDoc.DocumentName = "document"
       End If
-      ' Moves to the first net so PrintPage and QueryPageSettings can read Current.
+      ' Moves to the first net so PrintPage and QueryPageSettings can read Current, then on to
+      ' net FromPage; prPageNumber counts the nets passed.
       If Not prNetsToPrintEnumerator.MoveNext() Then Return
+      prPageNumber = 0
+      While prPageNumber + 1 < prDoc.PrinterSettings.FromPage AndAlso prNetsToPrintEnumerator.MoveNext()
+        prPageNumber += 1
+      End While
+      Return
     End If
     prPageNumber = 0
   End Sub

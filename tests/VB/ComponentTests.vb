@@ -229,8 +229,9 @@ Public Class ComponentTests
     Public Sub PrinterPrintsOnePagePerNetToThePdfPrinter()
         Dim doc = openTwoNets()
         Assert.Equal({True, True}, printedPages(doc, AddressOf DialogDriver.Accept))
-        ' pages 2 to 2: the first net's page stays blank
-        Assert.Equal({False, True}, printedPages(doc, DialogDriver.Pages(2, 2)))
+        ' a page range gives only its own pages
+        Assert.Equal({True}, printedPages(doc, DialogDriver.Pages(2, 2)))
+        Assert.Equal({True}, printedPages(doc, DialogDriver.Pages(1, 1)))
     End Sub
 
     <Fact>
