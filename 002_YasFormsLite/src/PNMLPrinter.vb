@@ -248,16 +248,14 @@ Public Class PNMLPrinter
       If prDoc.DocumentName = "" Then
         prDoc.DocumentName = "document"
       End If
-      ' Moves to the first net so PrintPage and QueryPageSettings can read Current, then on to
-      ' net FromPage; prPageNumber counts the nets passed.
+      ' Moves to the first net so PrintPage and QueryPageSettings can read Current.
       If Not prNetsToPrintEnumerator.MoveNext() Then Return
-      prPageNumber = 0
-      While prPageNumber + 1 < prDoc.PrinterSettings.FromPage AndAlso prNetsToPrintEnumerator.MoveNext()
-        prPageNumber += 1
-      End While
-      Return
     End If
     prPageNumber = 0
+    ' Then on to net FromPage; prPageNumber counts the nets passed. A selection reads no net.
+    While prPageNumber + 1 < prDoc.PrinterSettings.FromPage AndAlso prNetsToPrintEnumerator.MoveNext()
+      prPageNumber += 1
+    End While
   End Sub
 
   Private Sub prDoc_EndPrint(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintEventArgs) Handles prDoc.EndPrint
