@@ -34,7 +34,7 @@ Public Class GdiPlusCanvas
     ''' either handled event fires.
     ''' </summary>
     Public Sub New()
-        AddHandler DefaultFillColorChanged, AddressOf setDefaultConnectorStyle
+        AddHandler DefaultLineColorChanged, AddressOf setDefaultConnectorStyle
         AddHandler DefaultLineWidthChanged, AddressOf setDefaultConnectorStyle
     End Sub
 
@@ -296,7 +296,7 @@ Public Class GdiPlusCanvas
         ' The fill is the intersection of rect with the rounded path, so nothing is painted
         ' outside rect.
         Dim r As New Region(rect)
-        r.Intersect(roundedRect(rect, radius))
+        r.Intersect(path)
         Graphics.FillRegion(brush, r)
         r.Dispose()
         path.Dispose()
@@ -389,7 +389,7 @@ Public Class GdiPlusCanvas
 
         ' Rotation
         Dim rotation As Single
-        Dim myMatrix As System.Drawing.Drawing2D.Matrix = Transform.Clone
+        Dim myMatrix As System.Drawing.Drawing2D.Matrix = Transform
         myMatrix.Translate(startP.X, startP.Y)
         ' Atan2 gives the line's angle in radians, converted here to degrees for Rotate. A line
         ' pointing straight down in y gives 90.
@@ -407,6 +407,8 @@ Public Class GdiPlusCanvas
         Me.Transform = myMatrix
         ConnectorCaps.Draw(cap, Me, cs)
         Me.Transform = oldTransform
+        myMatrix.Dispose()
+        oldTransform.Dispose()
 
     End Sub
 

@@ -50,11 +50,12 @@ Public Module Imager
       Dim newBoxSize As New SizeF(bndindBox.Width * scale, bndindBox.Height * scale)
       Dim bitmapSize As Size = Size.Round(newBoxSize)
 
+      ' An empty net gives no bitmap.
+      If bitmapSize.Width = 0 Or bitmapSize.Height = 0 Then
+         Return Nothing
+      End If
       ' make big enough for the entire drawing
       Dim bmp As New Bitmap(bitmapSize.Width, bitmapSize.Height, PixelFormat.Format32bppArgb) ' need alpha for transparency
-      If bitmapSize.Width = 0 Or bitmapSize.Height = 0 Then
-         Return bmp
-      End If
       Dim g As Graphics = Nothing
       Try
          g = Graphics.FromImage(bmp)
@@ -89,7 +90,8 @@ Public Module Imager
       Dim newBoxSize As New SizeF(bndindBox.Width * scale, bndindBox.Height * scale)
       Dim bitmapSize As Size = Size.Round(newBoxSize)
 
-      ' make big enough for the entire drawing
+      ' make big enough for the entire drawing; an empty net gives no metafile
+      If bitmapSize.Width = 0 Or bitmapSize.Height = 0 Then Return Nothing
       Dim bmp As New Bitmap(bitmapSize.Width, bitmapSize.Height, PixelFormat.Format32bppArgb) ' need alpha for transparency
 
       Dim metafilePointer As IntPtr
@@ -116,6 +118,7 @@ Public Module Imager
          ' The HDC taken from g has to be released before g is disposed.
          g.ReleaseHdc(metafilePointer)
          g.Dispose()
+         bmp.Dispose()
       End Try
       ' If an error occurs before the metafile is created, the outer catch swallows it and Nothing
       ' is returned.

@@ -91,7 +91,7 @@ Public Module Utilities
     'first one that was found.
     Public Function ImageFormat(ByVal fileExt As String) As Imaging.ImageFormat
         Dim fe As String
-        fe = fileExt
+        fe = fileExt.ToLower()
         ' These two extensions are matched exactly, including the dot, before the encoder lookup.
         ' Any other unrecognised or empty extension yields Nothing.
         Select Case fe
@@ -100,7 +100,7 @@ Public Module Utilities
             Case ".emf"
                 Return System.Drawing.Imaging.ImageFormat.Emf
         End Select
-        Return _imageFormat(encoderFor(fileExt))
+        Return _imageFormat(encoderFor(fe))
     End Function
 
     'Returns a String suitable for SaveFileDialog's Filter property listing

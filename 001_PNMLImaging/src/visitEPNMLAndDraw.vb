@@ -333,6 +333,7 @@ Partial Public MustInherit Class visitEPNMLAndDraw
             gPath.AddRectangle(New Rectangle(node.Left, node.Top, node.Width, node.Height))
         End If
         gPath.Transform(xForm)
+        xForm.Dispose()
         ' Hollow nodes are hit only near their outline. IsOutlineVisible with a 10-pixel pen
         ' accepts points within about 5 pixels of it, so a click in the middle does not hit
         ' the node.
@@ -340,9 +341,12 @@ Partial Public MustInherit Class visitEPNMLAndDraw
             Dim thickFramePen As New Pen(Color.Black, 10)
             Dim tempRet = gPath.IsOutlineVisible(pt, thickFramePen)
             thickFramePen.Dispose()
+            gPath.Dispose()
             Return tempRet
         Else
-            Return gPath.IsVisible(pt)
+            Dim tempRet = gPath.IsVisible(pt)
+            gPath.Dispose()
+            Return tempRet
         End If
     End Function
     ''' <summary>
@@ -408,9 +412,13 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         ' the rectangle only needs to touch that band.
         Dim outline As New Pen(Color.Black, 10)
         gp.Widen(outline)
+        outline.Dispose()
 
         Dim reg As Region = New Region(gp)
-        Return reg.IsVisible(rect)
+        gp.Dispose()
+        Dim tempRet = reg.IsVisible(rect)
+        reg.Dispose()
+        Return tempRet
     End Function
     ''' <summary>
     ''' The nearest segment of an arc to a point within a certain tolerance.
@@ -481,7 +489,10 @@ Partial Public MustInherit Class visitEPNMLAndDraw
             gPath.AddRectangle(New Rectangle(node.Left, node.Top, node.Width, node.Height))
         End If
         gPath.Transform(xForm)
-        Return Rectangle.Round(gPath.GetBounds) ' is inappropriately floating point....
+        xForm.Dispose()
+        Dim tempRet = Rectangle.Round(gPath.GetBounds) ' is inappropriately floating point....
+        gPath.Dispose()
+        Return tempRet
     End Function
     ''' <summary>
     ''' Tests whether a node is contained in a rectangle.
@@ -704,7 +715,6 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         ' Fill and outline share InPageCornerRadius, so the outline follows the filled shape.
         Canvas.DrawFilledRoundRect(fillToUse(inPage), rect, InPageCornerRadius)
         Canvas.DrawRoundRect(StyleToUse(CType(inPage, PNML.PNMLNode)), rect, InPageCornerRadius)
-        DrawNodeName(inPage)
     End Sub
 
     Protected Function SourceAttachmentPoint(ByVal arc As PNML.PNMLArc) As Point
@@ -756,10 +766,10 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         Dim angleBetweenLines As Single = angLine2 - angLine1
         Dim angleAttachLine As Single = 0.5F * angleBetweenLines
 
-        ' Each cut point lies bendRadius / tan(angle between the legs) from pThis, measured
-        ' along the leg towards pPrev or pNext. The corner is replaced by a straight segment
-        ' from first to last.
-        Dim tangentOfAngleAttachLine As Single = CType(bendRadius / Math.Tan(CType(angleBetweenLines, [Double])), Single)
+        ' Each cut point lies bendRadius / tan(half the angle between the legs) from pThis,
+        ' measured along the leg towards pPrev or pNext. The corner is replaced by a straight
+        ' segment from first to last.
+        Dim tangentOfAngleAttachLine As Single = CType(bendRadius / Math.Abs(Math.Tan(CType(angleAttachLine, [Double]))), Single)
 
         Dim first As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(tangentOfAngleAttachLine / Drawing.MathByC.LengthF(p2p3), p2p3))
         Dim last As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(tangentOfAngleAttachLine / Drawing.MathByC.LengthF(p2p1), p2p1))

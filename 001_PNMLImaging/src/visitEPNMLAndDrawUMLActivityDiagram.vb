@@ -203,11 +203,12 @@ Partial Public Class visitEPNMLAndDrawUMLActivityDiagram : Inherits visitEPNMLAn
   End Sub
 
   Private Sub drawNodeNameInCenter(ByVal node As PNMLNode)
-    ' The name is wrapped at 80 pixels and centred on the node.
-    Dim size = Canvas.MeasureString(Features.NameToDisplay(node), RegularFont, 80)
+    ' The name is wrapped at 60 pixels, as blockSize wraps it, and centred on the node.
+    Dim size = Canvas.MeasureString(Features.NameToDisplay(node), RegularFont, 60)
     Dim format = New StringFormat()
     format.Alignment = StringAlignment.Near
     Canvas.DrawStringWithRectangle(RegularFont, New RectangleF(node.cX - size.Width / 2, node.cY - size.Height / 2, size.Width, size.Height), Features.NameToDisplay(node), Color.Black, format)
+    format.Dispose()
   End Sub
 
   Friend Sub visitProcess(ByVal process As PNMLProcess)
@@ -226,9 +227,11 @@ Partial Public Class visitEPNMLAndDrawUMLActivityDiagram : Inherits visitEPNMLAn
       path.AddLine(p2, p3)
       path.AddLine(p3, p4)
       path.AddLine(p4, p1)
-      Dim region As New Region(New RectangleF(process.cX - halfWidth, process.cY - halfHeight, process.cX + halfWidth, process.cY + halfHeight))
+      Dim region As New Region(New RectangleF(process.cX - halfWidth, process.cY - halfHeight, 2 * halfWidth, 2 * halfHeight))
       region.Intersect(path)
       Canvas.FillRegion(fillToUse(process), region)
+      region.Dispose()
+      path.Dispose()
       rememberAttachmentPoints(process)
     ElseIf isBlock(process) Then
       ' Draw block:
@@ -288,9 +291,11 @@ Partial Public Class visitEPNMLAndDrawUMLActivityDiagram : Inherits visitEPNMLAn
       ' The bar matrix is applied before any transform the canvas already has.
       canvasTransform.Multiply(matrix)
       Canvas.Transform = canvasTransform
+      canvasTransform.Dispose()
       Canvas.DrawFilledRectangle(barColor, -halfWidth, -halfHeight, 2 * halfWidth, 2 * halfHeight)
       Canvas.EndContainer(gContainer)
       rememberBarAttachmentPoints(process, matrix)
+      matrix.Dispose()
     End If
   End Sub
 
@@ -314,9 +319,9 @@ Partial Public Class visitEPNMLAndDrawUMLActivityDiagram : Inherits visitEPNMLAn
 
     Friend Function InvertedRelativeAngleOfSourceAdjacentPoint(ByVal arc As PNMLArc) As Double
       Dim angle = RelativeAngleOfSourceAdjacentPoint(arc)
-      ' This turns the direction around by 180 degrees, for example 30 becomes -150 and -30
-      ' becomes 150. An angle of exactly 0 stays 0, because Math.Sign(0) is 0.
-      Return angle - 180 * Math.Sign(angle)
+      ' This turns the direction around by 180 degrees, for example 30 becomes -150, -30
+      ' becomes 150 and 0 becomes 180.
+      Return angle - 180 * If(angle > 0, 1, -1)
     End Function
 
     Friend Function RelativeAngleOfTargetAdjacentPoint(ByVal arc As PNMLArc) As Double
@@ -327,7 +332,7 @@ Partial Public Class visitEPNMLAndDrawUMLActivityDiagram : Inherits visitEPNMLAn
 
     Friend Function InvertedRelativeAngleOfTargetAdjacentPoint(ByVal arc As PNMLArc) As Double
       Dim angle = RelativeAngleOfTargetAdjacentPoint(arc)
-      Return angle - 180 * Math.Sign(angle)
+      Return angle - 180 * If(angle > 0, 1, -1)
     End Function
 
   End Class

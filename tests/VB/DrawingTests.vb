@@ -99,16 +99,23 @@ Public Class DrawingTests
         Dim mf = Imager.MetaFileWithNet(net, False, 1)
         Assert.NotNull(mf)
         Assert.IsType(Of Metafile)(mf)
+        ' an empty net gives neither picture
+        Dim empty = PNMLIO.PNMLIO.Import(Xml.XmlReader.Create(New IO.StringReader("<pnml><net id=""e""/></pnml>")), Nothing)
+        Assert.Null(Imager.BitmapWithNet(empty, True, 1))
+        Assert.Null(Imager.MetaFileWithNet(empty, False, 1))
     End Sub
 
     <Fact>
     Public Sub HitTestsFindNodesArcsAndSupportPointsNearby()
         Dim net = Load("draw-petri.pnml")
-        ' as in an editor, the painter has drawn the net before it is asked
+        ' as in an editor, the painter has drawn the net before it is asked, in the editor's line colour
         Dim canvas As New GdiPlusCanvas()
+        canvas.DefaultLineColor = Color.Blue
         Dim painter As New visitEPNMLAndDrawPetrinet(canvas)
-        canvas.Graphics = Graphics.FromImage(New Bitmap(600, 300))
+        Dim bmp As New Bitmap(600, 300)
+        canvas.Graphics = Graphics.FromImage(bmp)
         painter.visitNet(net)
+        AssertRgb(Color.Blue, bmp.GetPixel(107, 80))                         ' arc a1
         Dim sel = net.ContentAsSelection
         Dim t1 = Node(net, "t1"), p3 = Node(net, "p3")
         Dim a3 = Arc(net, "a3")
