@@ -91,8 +91,8 @@ Public Module Utilities
     'first one that was found.
     Public Function ImageFormat(ByVal fileExt As String) As Imaging.ImageFormat
         Dim fe As String
-        fe = fileExt.ToLower()
-        ' These two extensions are matched exactly, including the dot, before the encoder lookup.
+        fe = LCase(fileExt)
+        ' These two extensions are matched in any case, including the dot, before the encoder lookup.
         ' Any other unrecognised or empty extension yields Nothing.
         Select Case fe
             Case ".eps"
