@@ -50,9 +50,8 @@ Public Class PNMLImporter
 
     Public Function Open(ByVal filename As String, ByVal alwaysAskFilename As Boolean, ByVal retryOnFailure As Boolean) As PNMLDocument
 START:
-        ' Checks the dialog's remembered file, not the filename argument: without
-        ' alwaysAskFilename, a first call with an unset dialog still shows it.
-        If alwaysAskFilename OrElse Not System.IO.File.Exists(ofdPnml.FileName) Then
+        ' Without alwaysAskFilename, the dialog shows only when the given file does not exist.
+        If alwaysAskFilename OrElse Not System.IO.File.Exists(filename) Then
             If filename <> "" Then
                 ofdPnml.FileName = filename
             End If

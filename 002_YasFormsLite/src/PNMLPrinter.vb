@@ -180,10 +180,10 @@ Public Class PNMLPrinter
   End Sub
 
   Private Sub prDoc_QueryPageSettings(ByVal sender As Object, ByVal e As System.Drawing.Printing.QueryPageSettingsEventArgs) Handles prDoc.QueryPageSettings
-    ' The paper matches the current net's bounding box, at least 1x1 so an empty box still gives
-    ' a valid size.
+    ' The paper matches the current net's bounding box, or the selection's when the selection
+    ' prints, at least 1x1 so an empty box still gives a valid size.
     If Not Me.FitPaperToDiagram Then Return
-    Dim currentNet As PNML.PNMLNet = Me.prNetsToPrintEnumerator.Current
+    Dim currentNet As PNML.PNMLNet = If(prDoc.PrinterSettings.PrintRange = System.Drawing.Printing.PrintRange.Selection, selection.AsDocument(), Me.prNetsToPrintEnumerator.Current)
     Dim sizeNet As System.Drawing.Size = currentNet.ContentAsSelection.BoundingBox.Size
     sizeNet = New System.Drawing.Size(Math.Max(sizeNet.Width, 1), Math.Max(sizeNet.Height, 1))
     ' A 640x480 box gives a paper named "640x480 pixels". PaperSize takes hundredths of an inch,

@@ -34,6 +34,9 @@ Public Class BasicControlsTests
         Dim copy = xc.Document
         copy.DocumentElement.RemoveAll()
         Assert.Equal("n1", xc.Document.DocumentElement.FirstChild.Attributes("id").Value)
+        ' text set as XML shows too
+        xc.Text = "<pnml><net id=""n2""/></pnml>"
+        Assert.Contains("<net id=""n2"" />", xc.Text)
     End Sub
 
     <Fact>
@@ -56,6 +59,9 @@ Public Class BasicControlsTests
             Assert.Equal(ScrollBars.None, tb.ScrollBars)
             tb.Text = String.Join(Environment.NewLine, Enumerable.Repeat("line", 20))
             Assert.Equal(ScrollBars.Vertical, tb.ScrollBars)
+            ' one long line, wrapped, is as high as many lines
+            tb.Text = String.Join(" ", Enumerable.Repeat("word", 100))
+            Assert.True(tb.ScrollBars.HasFlag(ScrollBars.Vertical))
         End Using
     End Sub
 

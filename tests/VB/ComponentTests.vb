@@ -110,9 +110,10 @@ Public Class ComponentTests
             Assert.True(New PNMLNetExporter().Save(doc.ContentAsSelection))
         End Using
         Dim back As PNMLDocument
-        ' The importer's dialog shows on its first call; the user accepts the given name.
+        ' The importer reads an existing file without its dialog.
         Using driver As New DialogDriver(DialogDriver.FileName(lola))
             back = New YasFormsLite.PNMLImporter().Open(lola, False, False)
+            Assert.Empty(driver.Titles)
         End Using
         Assert.Equal(flat(doc), flat(back))
     End Sub
@@ -194,10 +195,10 @@ Public Class ComponentTests
     End Sub
 
     ''' <summary>Prints doc, the print dialog answered by answer; per page of the PDF that the PDF printer writes, whether anything is drawn on it.</summary>
-    Private Shared Function printedPages(ByVal doc As PNMLDocument, ByVal answer As Action(Of Form)) As Boolean()
+    Private Shared Function printedPages(ByVal doc As PNMLDocument, ByVal answer As Action(Of Form), Optional ByVal fitPaper As Boolean = False) As Boolean()
         Dim pdfDir As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
         Dim before As New HashSet(Of String)(If(Directory.Exists(pdfDir), Directory.GetFiles(pdfDir), New String() {}))
-        Dim printer As New PNMLPrinter()
+        Dim printer As New PNMLPrinter() With {.FitPaperToDiagram = fitPaper}
         Assert.True(printer.CanPrint(doc.ContentAsSelection))
         Using driver As New DialogDriver(answer)
             printer.Print(doc.ContentAsSelection)
@@ -232,6 +233,8 @@ Public Class ComponentTests
         ' a page range gives only its own pages
         Assert.Equal({True}, printedPages(doc, DialogDriver.Pages(2, 2)))
         Assert.Equal({True}, printedPages(doc, DialogDriver.Pages(1, 1)))
+        ' a selection on paper fitted to it prints as one page
+        Assert.Equal({True}, printedPages(doc, AddressOf DialogDriver.Selection, True))
     End Sub
 
     <Fact>
@@ -326,6 +329,12 @@ Friend NotInheritable Class DialogDriver
                    Accept(f)
                End Sub
     End Function
+
+    ''' <summary>Chooses the selection in a print dialog and accepts.</summary>
+    Public Shared Sub Selection(ByVal f As Form)
+        controls(f).OfType(Of RadioButton)().First(Function(r) r.Text.Replace("&", "") = "Selection").Checked = True
+        Accept(f)
+    End Sub
 
     Public Shared Sub Accept(ByVal f As Form)
         If f.AcceptButton IsNot Nothing Then CType(f.AcceptButton, Button).PerformClick() Else f.Close()

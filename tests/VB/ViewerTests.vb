@@ -27,6 +27,13 @@ Public Class ViewerTests
             form.Controls.Add(viewer)
             form.Show()
             Application.DoEvents()
+            ' an empty viewer with the grid on shows its lines: x = 40 is one, x = 50 lies between
+            viewer.GridSize = New Size(20, 20)
+            viewer.GridLineWidth = 1
+            viewer.GridVisible = True
+            Dim grid = Render(viewer)
+            Assert.NotEqual(grid.GetPixel(50, 10).ToArgb(), grid.GetPixel(40, 10).ToArgb())
+            viewer.GridVisible = False
             viewer.Initialize(net.ContentAsSelection)
 
             ' transition t1 at (160, 80) and case-sensitive place p2 at (260, 80)

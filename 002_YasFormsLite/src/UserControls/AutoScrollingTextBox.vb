@@ -41,8 +41,11 @@ Namespace UserControls
         If Not Me.WordWrap Then
           flag = flag Or System.Drawing.StringFormatFlags.NoWrap
         End If
-        ' With an unbounded layout width, wrapping cannot cap the measured width.
-        Dim textSize As System.Drawing.SizeF = g.MeasureString(Me.Text, Me.Font, Integer.MaxValue, New System.Drawing.StringFormat(flag))
+        ' Wrapped text is measured at the box's client width, so a long line counts as the lines
+        ' it wraps to; otherwise the layout width is unbounded.
+        Dim sf As New System.Drawing.StringFormat(flag)
+        Dim textSize As System.Drawing.SizeF = g.MeasureString(Me.Text, Me.Font, If(Me.WordWrap, Me.ClientSize.Width, Integer.MaxValue), sf)
+        sf.Dispose()
 
         '10% offset for horizontal scrollbar presence (scrollbar width is system defined)
         Dim hsbpres As System.Windows.Forms.ScrollBars = System.Windows.Forms.ScrollBars.None

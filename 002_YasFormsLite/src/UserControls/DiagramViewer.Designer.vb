@@ -21,7 +21,7 @@ Partial Public Class DiagramViewer
         ' 
         Me.Name = "DiagramViewer"
         Me.Size = New System.Drawing.Size(464, 392)
-        Me.ForeColor = System.Drawing.SystemColors.Control
+        Me.BackColor = System.Drawing.SystemColors.Control
     End Sub
 End Class
 End Namespace

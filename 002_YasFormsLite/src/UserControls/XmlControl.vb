@@ -15,8 +15,8 @@ Public Class XmlControl
     End Sub
 
     ''' <summary>
-    ''' Parses the value into a new document. Invalid XML makes LoadXml throw, which leaves the held
-    ''' document empty.
+    ''' Parses the value into a new document and shows it as indented text, as Document does.
+    ''' Invalid XML makes LoadXml throw, which leaves the held document empty and the text as it was.
     ''' </summary>
     Public Overrides Property Text() As String
         Get
@@ -25,6 +25,7 @@ Public Class XmlControl
         Set(ByVal Value As String)
             _xDoc = New XmlDocument
             _xDoc.LoadXml(Value)
+            MyBase.Text = textFromXml
         End Set
     End Property
 
