@@ -121,7 +121,7 @@ Public Class PNMLImageExporterLite
                 MessageBox.Show("Could not determine image format to use, not saving the image.", "Error saving image:")
                 Return False
             End If
-            saveCurrentNetAsImage(sel, fs, iFmt, useColor, asUmlAd)
+            If Not saveCurrentNetAsImage(sel, fs, iFmt, useColor, asUmlAd) Then Return False
         Catch ex As Exception
             MessageBox.Show("Cannot save image " & filename, "Error saving image", MessageBoxButtons.OK)
             Return False
@@ -149,8 +149,8 @@ Public Class PNMLImageExporterLite
                 gr = Graphics.FromImage(map)
                 gr.DrawImage(mf, 0, 0)
             Finally
-                gr.Dispose()
-                map.Dispose()
+                If gr IsNot Nothing Then gr.Dispose()
+                If map IsNot Nothing Then map.Dispose()
             End Try
 
         Finally
@@ -170,9 +170,11 @@ Public Class PNMLImageExporterLite
             Try
                 Dim mf = PNMLImaging.Imager.MetaFileWithNet(sel.Net, asUmlAd, Scale)
                 writeMetafile(mf, output)
-                ' On success this method closes the caller's stream.
+                mf.Dispose()
+                ' This method closes the caller's stream, on failure too.
                 output.Close()
             Catch ex As Exception
+                output.Close()
                 MessageBox.Show("export failed: " & ex.Message, "Exporting to EMF ...")
                 Return False
             End Try
@@ -180,8 +182,10 @@ Public Class PNMLImageExporterLite
             Try
                 Dim map = PNMLImaging.Imager.BitmapWithNet(sel.Net, asUmlAd, Scale)
                 map.Save(output, imgFmt)
+                map.Dispose()
                 output.Close()
             Catch ex As Exception
+                output.Close()
                 MessageBox.Show("export failed: " & ex.Message, "Exporting to " & imgFmt.ToString)
                 Return False
             End Try

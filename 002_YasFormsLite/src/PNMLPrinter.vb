@@ -161,6 +161,7 @@ Public Class PNMLPrinter
     Try
       prPreviewDialog.ShowDialog()
     Catch ex As Exception
+      MessageBox.Show(ex.Message, "Print preview failed")
     End Try
   End Sub
 

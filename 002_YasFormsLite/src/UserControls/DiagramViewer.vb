@@ -339,6 +339,7 @@ Partial Public Class DiagramViewer
                     g.DrawLine(useP, x, rct.Top, x, rct.Bottom)
                 Next
             End If
+            useP.Dispose()
         End If
     End Sub
 
@@ -357,8 +358,8 @@ Partial Public Class DiagramViewer
             If PNMLUtilities.Features.ExperimentalMode Then
                 Dim r As Rectangle = EditState.Net.ContentAsSelection.BoundingBox
 
-                g.DrawRectangle(New Pen(Color.Bisque), r)
-                g.DrawRectangle(New Pen(Color.Beige), Grid.Expanded(r))
+                g.DrawRectangle(Pens.Bisque, r)
+                g.DrawRectangle(Pens.Beige, Grid.Expanded(r))
             End If
 
             canvas.Graphics = g
@@ -372,6 +373,9 @@ Partial Public Class DiagramViewer
                 Static selCanvas As New PNMLImaging.GdiPlusCanvas
                 Static selDrawer As New PNMLImaging.visitEPNMLAndDrawPetrinet(selCanvas, SelectionColor)
                 selCanvas.Graphics = g
+                ' The drawer took the colour at its first use; a changed SelectionColor is set anew.
+                selCanvas.DefaultLineColor = SelectionColor
+                selCanvas.DefaultFillColor = SelectionColor
                 selDrawer.visitSelection(SelectedObjects)
             End If
         Catch ie As InvalidOperationException

@@ -1,6 +1,6 @@
 Namespace UserControls
 ''' <summary>
-''' Shows RoleFire boxes side by side in pnDummy, one per role entry. It adds one role-less box when
+''' Shows RoleFire boxes side by side in pnDummy, one per role. It adds one role-less box when
 ''' the document is case sensitive and some transition has no possible roles.
 ''' </summary>
 Public Class RoleFireSelect
@@ -32,14 +32,14 @@ Public Class RoleFireSelect
                 mustAddRoleBox = True
             Else
                 For Each r As PNML.PNMLRole In t.PossibleRoles
-                    actualRoles.Add(r)
+                    If Not actualRoles.Contains(r) Then actualRoles.Add(r)
                 Next r
             End If
         Next t
         ' The role-less box is kept only for case-sensitive documents.
         If mustAddRoleBox Then mustAddRoleBox = _net.Document.IsCaseSensitive
 
-        'actualRoles may contain duplicates!
+        'actualRoles holds each role once, however many transitions share it.
         Dim nrNeededBoxes As Integer = actualRoles.Count
 
         If mustAddRoleBox Then nrNeededBoxes += 1
