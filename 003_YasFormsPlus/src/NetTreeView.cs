@@ -177,6 +177,7 @@ namespace YasFormsPlus
 		/// </summary>
 		protected override void OnAfterSelect(TreeViewEventArgs e)
 		{
+			base.OnAfterSelect(e);
 			if (_selectedNode == null) 
 			{
 				_selectedNode = e.Node;

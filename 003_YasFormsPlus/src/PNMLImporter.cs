@@ -99,9 +99,8 @@ namespace YasFormsPlus
 		{
 			while (true) 
 			{ 
-				// On the first call the dialog's FileName is empty, so the dialog is always shown
-				// then.
-				if (alwaysAskFilename || !File.Exists(ofdPnml.FileName))
+				// Without alwaysAskFilename the dialog is shown only when no existing file is named.
+				if (alwaysAskFilename || !File.Exists(filename))
 				{
 					// A non-empty name only prefills the dialog; the user can still choose another
 					// file.
@@ -164,8 +163,10 @@ namespace YasFormsPlus
 										// import-failed prompt below.
 										break; 
 									 }
-					case ".lola":    TextReader TR = new StreamReader(filename);
-									 result = PNML2Lola.IO.ImportLola(TR);
+					case ".lola":    using (TextReader TR = new StreamReader(filename))
+									 {
+										result = PNML2Lola.IO.ImportLola(TR);
+									 }
 									 return result;
 					case ".pnml":
 					case ".epnml": 	 result = PNMLIO.PNMLIO.ImportFile(filename);
@@ -184,7 +185,8 @@ namespace YasFormsPlus
 			{
 				return null;
 			}
-			return null;
+			// Retry reads the file again, for instance after the user has mended it.
+			return openOnce(filename);
 
 		}
 		

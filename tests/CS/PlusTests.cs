@@ -53,6 +53,10 @@ namespace Tests.CS
                     controls.OfType<Button>().Single(b => cancel ? b.Text == "Cancel" : b.Text == "Save" || b.Text == "Open").PerformClick();
                 });
 
+            /// <summary>When the next message box shows: does first (if given), then presses the button.</summary>
+            public static void AnswerMessageBox(string button, Action first = null) =>
+                OnNextModal(controls => { first?.Invoke(); controls.OfType<Button>().Single(b => b.Text == button).PerformClick(); });
+
             /// <summary>Types a new label into the node's open label editor and ends the edit with it.</summary>
             public static void TypeLabel(TreeNode node, string label)
             {
@@ -100,17 +104,29 @@ namespace Tests.CS
         public void ImporterOpensLolaThroughItsDialogAndPnmlDirectly()
         {
             var importer = new YasFormsPlus.PNMLImporter();
-            // The first call always shows the dialog, prefilled with the name: the user presses Open.
+            // An existing file is opened without the dialog, also on the first call: a needless dialog is cancelled.
+            string pnmlPath = TestFiles.DataFile("plus-net.pnml");
+            User.AnswerFileDialog(null, null, cancel: true);
+            PNMLDocument pnml = importer.Open(pnmlPath, false, false);
+            Assert.Equal(pnmlPath, pnml?.FilePath);
+            Assert.Equal(new[] { "top", "A", "B", "C" }, pnml.AllNets().Select(n => n.Id));
+
+            // Asked for, the dialog shows, prefilled with the name: cancelled it gives null, else the user presses Open.
             string lolaPath = TestFiles.DataFile("plus-net.lola");
             Assert.True(File.Exists(lolaPath)); // else the dialog would wait on its own "does not exist" box
+            Assert.Null(importer.Open(lolaPath, true, false));
             User.AnswerFileDialog(null, null);
-            PNMLDocument lola = importer.Open(lolaPath, false, false);
+            PNMLDocument lola = importer.Open(lolaPath, true, false);
             Assert.Equal(new[] { "go->done 0/1", "place done 0", "place start 1", "start->go 1/0", "transition go" }, Flat(lola));
+            // The file is closed again.
+            using (new FileStream(lolaPath, FileMode.Open, FileAccess.ReadWrite, FileShare.None)) { }
 
-            string pnmlPath = TestFiles.DataFile("plus-net.pnml");
-            PNMLDocument pnml = importer.Open(pnmlPath, false, false);
-            Assert.Equal(pnmlPath, pnml.FilePath);
-            Assert.Equal(new[] { "top", "A", "B", "C" }, pnml.AllNets().Select(n => n.Id));
+            // Invalid contents: the user mends the file and presses Retry, which reads it again.
+            string bad = Path.Combine(Path.GetTempPath(), "plus-bad-" + Guid.NewGuid().ToString("N") + ".lola");
+            File.WriteAllText(bad, "PLACE");
+            User.AnswerMessageBox("Retry", () => File.Copy(lolaPath, bad, true));
+            Assert.Equal(Flat(lola), Flat(importer.Open(bad, false, false)));
+            File.Delete(bad);
         }
 
         [Fact]
@@ -160,9 +176,12 @@ namespace Tests.CS
                 Assert.Equal("Beta", tv.SelectedNode.Text);
                 Assert.Empty(picked);
 
+                var selected = new List<string>();
+                tv.AfterSelect += (s, e) => selected.Add(e.Node.Text);
                 TreeNode gamma = User.Find(tv, "Gamma");
                 tv.SelectedNode = gamma;
                 Assert.Equal(new[] { "C" }, picked);
+                Assert.Equal(new[] { "Gamma" }, selected);
                 Assert.Equal(Color.Red, gamma.ForeColor);
                 Assert.Equal(Color.Black, User.Find(tv, "Beta").ForeColor);
             }
@@ -211,6 +230,12 @@ namespace Tests.CS
                 view.TemplateFilename = TestFiles.DataFile("plus-net.pnml");
                 doc = view.NetWithInteractionPatterns.Document;
                 TreeView tv = User.All(view).OfType<TreeView>().Single();
+                Assert.Equal(new[] { "Alpha(pattern2)", "Top(pattern)" }, tv.Nodes.Cast<TreeNode>().Select(User.Shape));
+
+                // A template that cannot be read changes nothing.
+                view.TemplateFilename = TestFiles.DataFile("missing.pnml");
+                Assert.Equal(TestFiles.DataFile("plus-net.pnml"), view.TemplateFilename);
+                Assert.Same(doc, view.NetWithInteractionPatterns.Document);
                 Assert.Equal(new[] { "Alpha(pattern2)", "Top(pattern)" }, tv.Nodes.Cast<TreeNode>().Select(User.Shape));
 
                 // Selecting a subnet reports it and opens its label for editing; the typed name renames it.

@@ -86,7 +86,9 @@ namespace YasFormsPlus.UserControls
 		private void makeAllTreeNodesBlack(TreeNode treeNode)
 		{
 			treeNode.ForeColor = Color.Black;
+			Font underlined = treeNode.NodeFont;
 			treeNode.NodeFont = null;
+			if (underlined != null) underlined.Dispose();
 			foreach (TreeNode t in treeNode.Nodes)
 				makeAllTreeNodesBlack(t);
 		}
@@ -125,10 +127,13 @@ namespace YasFormsPlus.UserControls
 				// Setting the same file name again does not reload the template.
 				if (fTemplateFilename == value)
 					return;
+				// A missing or unreadable file gives null; the name, the tree and the net then stay
+				// as they were.
+				PNMLDocument template = templateDocument(value);
+				if (template == null)
+					return;
 				fTemplateFilename = value;
-				// A missing or unreadable file gives null. This throws in the setter when
-				// AllNets() is called on null.
-				NetWithInteractionPatterns = templateDocument(value);
+				NetWithInteractionPatterns = template;
 			}
 		}
 
