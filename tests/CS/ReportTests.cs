@@ -30,18 +30,20 @@ namespace Tests.CS
 
         static object[] Row(DataRow row, params string[] columns) => columns.Select(c => row[c]).ToArray();
 
-        /// <summary>Runs act while closing the message boxes RunReporterTabbed shows.</summary>
-        static void ClosingMessageBoxes(Action act)
+        /// <summary>Runs act while closing any message box; gives how many were closed.</summary>
+        static int ClosingMessageBoxes(Action act)
         {
+            int closed = 0;
             using (var timer = new Timer { Interval = 50 })
             {
                 timer.Tick += (s, e) =>
                 {
-                    foreach (var f in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToArray()) f.Close();
+                    foreach (var f in Application.OpenForms.Cast<Form>().Where(f => f.Modal).ToArray()) { f.Close(); closed++; }
                 };
                 timer.Start();
                 act();
             }
+            return closed;
         }
 
         /// <summary>Cases 2 and 3 arrive at 0 and are handled by the two clerks until 5; one leaves
@@ -90,9 +92,10 @@ namespace Tests.CS
                 foreach (Control c in new Control[] { resources, fired, log, runReport }) tabs.Add(c);
                 form.Controls.Add(tabs);
                 form.Show();
-                ClosingMessageBoxes(() => tabs.StartMonitoring(game));
+                // Starting and updating show no message box.
+                Assert.Equal(0, ClosingMessageBoxes(() => tabs.StartMonitoring(game)));
                 Play(doc, game);
-                ClosingMessageBoxes(tabs.UpdateReport);
+                Assert.Equal(0, ClosingMessageBoxes(tabs.UpdateReport));
 
                 var general = Find(tabs, "reportTabGeneral");
                 Assert.Equal(new[] { "10", "3", "2" },
@@ -118,6 +121,11 @@ namespace Tests.CS
                 Assert.Equal(halfFirings, logged.Rows.Count);
                 Assert.Equal(new object[] { 0.0, "consume", "arrive", 2 }, Row(logged.Rows[0], "time", "event", "transition", "case"));
                 Assert.Equal(new object[] { 10.0, "produce", "leave" }, Row(logged.Rows[14], "time", "event", "transition"));
+
+                // A reset between runs clears the counts, also while the game is still monitored.
+                tabs.Reset();
+                Assert.Equal(new[] { "0", "0", "0" },
+                    new[] { "lbNow", "lbNrCasesGenerated", "lbNrCasesCompleted" }.Select(n => Find(general, n).Text));
             }
 
             // Summed before averaging; open cases kept apart when not filtered; experimental columns.

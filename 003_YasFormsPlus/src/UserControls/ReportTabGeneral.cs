@@ -167,14 +167,10 @@ namespace YasFormsPlus.UserControls
 		/// </summary>
 		public void Reset()
 		{
-			// The counters are cleared only when no game is attached, that is after
-			// StopMonitoring. While a game is monitored they keep showing its values.
-			if (_game == null)
-			{
-				ucCurrentSimulationCounts.CurrentNrCasesCompleted.Value = 0;
-				ucCurrentSimulationCounts.CurrentNrCasesGenerated.Value = 0;
-				ucCurrentSimulationCounts.CurrentTime.Value = 0;
-			}
+			// The counters are cleared also while a game is monitored.
+			ucCurrentSimulationCounts.CurrentNrCasesCompleted.Value = 0;
+			ucCurrentSimulationCounts.CurrentNrCasesGenerated.Value = 0;
+			ucCurrentSimulationCounts.CurrentTime.Value = 0;
 		}
 		#endregion
 

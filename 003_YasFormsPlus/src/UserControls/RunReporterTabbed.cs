@@ -150,7 +150,7 @@ namespace YasFormsPlus.UserControls
         #region private methods
 
         /// <summary>
-        /// Shows a message box on every call, both when starting monitoring and on each update.
+        /// Shows a message box only when no report can be shown for the present model.
         /// </summary>
         private bool emptyReports()
 		{
@@ -161,8 +161,6 @@ namespace YasFormsPlus.UserControls
 				return false;
 			}
 
-			MessageBox.Show(
-				"Run a simulation to obtain a report.");
             return true;
         }
 
