@@ -25,10 +25,9 @@ namespace YasFormsPlus
 		/// </summary>
 		private System.ComponentModel.Container components;
 		/// <summary>
-		/// Chains to the parameterless constructor, so InitializeComponent and myInitialize run
-		/// twice on this path and the three processors are added twice.
+		/// Adding the component to the container makes it disposed together with that container.
 		/// </summary>
-		public PNMLImageExporter(IContainer Container):this()
+		public PNMLImageExporter(IContainer Container)
 		{
 			Container.Add(this);
 			InitializeComponent();
@@ -150,8 +149,8 @@ namespace YasFormsPlus
 			{
 				// The net is first rendered to a bitmap at the current scale and style, then
 				// written as EPS, so the output is a raster image.
-				Bitmap bmp = Imager.BitmapWithNet(this.Selection.Net, this.AsUmlAd, this.Scale);
-				BitmapExporter.ToEPS(bmp, fs, true);
+				using (Bitmap bmp = Imager.BitmapWithNet(this.Selection.Net, this.AsUmlAd, this.Scale))
+					BitmapExporter.ToEPS(bmp, fs, true);
 			}
 			catch(BitmapExporterException x)
 			{
