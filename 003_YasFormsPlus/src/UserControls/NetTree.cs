@@ -103,6 +103,7 @@ namespace YasFormsPlus.UserControls
 			{
 				this.gbTreeview.Text = this.Text;
 			}
+			base.OnTextChanged(e);
 		}
 		private void gbTreeview_TextChanged(object sender, EventArgs e)
 		{

@@ -25,7 +25,9 @@ Public Class NetTreeView
     Private Sub makeAllTreeNodesBlack(ByVal treeNode As TreeNode)
         treeNode.ForeColor = Color.Black
         ' Nothing makes the node use the tree's font again, which removes the underline.
+        Dim underlined As Font = treeNode.NodeFont
         treeNode.NodeFont = Nothing
+        If underlined IsNot Nothing Then underlined.Dispose()
         Dim tn As TreeNode
         For Each tn In treeNode.Nodes
             Me.makeAllTreeNodesBlack(tn)

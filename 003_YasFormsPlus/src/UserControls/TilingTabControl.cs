@@ -384,9 +384,8 @@ namespace YasFormsPlus.UserControls
 
 			private void setControlText(Object sender, EventArgs e)
 			{		
-				Control c = (Control)sender;
-				if (c.Text != Text)
-					c.Text = Text;
+				if (_ctrl.Text != Text)
+					_ctrl.Text = Text;
 			}
 
 
