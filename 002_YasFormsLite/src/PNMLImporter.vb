@@ -96,8 +96,9 @@ START:
                 Return doc
             End If    ' else
 
-            Dim tr As System.IO.TextReader = New System.IO.StreamReader(filename)
-            Return PNML2Lola.IO.ImportLola(tr)
+            Using tr As System.IO.TextReader = New System.IO.StreamReader(filename)
+                Return PNML2Lola.IO.ImportLola(tr)
+            End Using
         Catch ex As Exception
             Return Nothing
         End Try

@@ -116,6 +116,8 @@ Public Class ComponentTests
             Assert.Empty(driver.Titles)
         End Using
         Assert.Equal(flat(doc), flat(back))
+        ' and has closed it again
+        File.Open(lola, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
     End Sub
 
     <Fact>
