@@ -171,23 +171,23 @@ Public Class PNMLImageExporterLite
                 Dim mf = PNMLImaging.Imager.MetaFileWithNet(sel.Net, asUmlAd, Scale)
                 writeMetafile(mf, output)
                 mf.Dispose()
-                ' This method closes the caller's stream, on failure too.
-                output.Close()
             Catch ex As Exception
-                output.Close()
                 MessageBox.Show("export failed: " & ex.Message, "Exporting to EMF ...")
                 Return False
+            Finally
+                ' This method closes the caller's stream, on failure too.
+                output.Close()
             End Try
         Else
             Try
                 Dim map = PNMLImaging.Imager.BitmapWithNet(sel.Net, asUmlAd, Scale)
                 map.Save(output, imgFmt)
                 map.Dispose()
-                output.Close()
             Catch ex As Exception
-                output.Close()
                 MessageBox.Show("export failed: " & ex.Message, "Exporting to " & imgFmt.ToString)
                 Return False
+            Finally
+                output.Close()
             End Try
         End If
         Return True
