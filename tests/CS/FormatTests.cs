@@ -9,7 +9,7 @@ using Xunit;
 
 namespace Tests.CS
 {
-    /// <summary>BPMN import, EPS and Visio export through the components of 003 (jobs 20 and 22).</summary>
+    /// <summary>BPMN import, EPS and Visio export through the components of 003.</summary>
     public class FormatTests
     {
         static Control[] All(Control c) => c.Controls.Cast<Control>().SelectMany(x => new[] { x }.Concat(All(x))).ToArray();

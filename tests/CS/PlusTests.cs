@@ -11,7 +11,7 @@ using YasFormsPlus.UserControls;
 
 namespace Tests.CS
 {
-    /// <summary>Jobs 20, 21, 23, 25 and 26 (Mono): the C# part's importer, LoLA exporter, trees and property editor.</summary>
+    /// <summary>The C# part's importer, LoLA exporter, trees and property editor.</summary>
     public class PlusTests
     {
         /// <summary>Drives controls and the next file dialog as a user does.</summary>

@@ -10,7 +10,7 @@ using YasFormsPlus.UserControls;
 
 namespace Tests.CS
 {
-    /// <summary>Simulation counts, stop conditions and the run reports (jobs 27, 28, 30, 31), fed
+    /// <summary>Simulation counts, stop conditions and the run reports, fed
     /// by a game played through its public calls.</summary>
     public class ReportTests
     {

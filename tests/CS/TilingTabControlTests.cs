@@ -5,7 +5,7 @@ using YasFormsPlus.UserControls;
 
 namespace Tests.CS
 {
-    /// <summary>Tabs that split, move and close (job 29).</summary>
+    /// <summary>Tabs that split, move and close.</summary>
     public class TilingTabControlTests
     {
         static TabControl[] Panes(Control c) =>

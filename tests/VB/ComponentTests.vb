@@ -5,7 +5,7 @@ Imports PNML
 Imports YasFormsLite
 
 ''' <summary>
-''' Jobs 6-12: the file, clipboard and print components of 002, called as a host calls them, their
+''' The file, clipboard and print components of 002, called as a host calls them, their
 ''' dialogs answered by a DialogDriver as a user would answer them.
 ''' </summary>
 Public Class ComponentTests

@@ -2,7 +2,7 @@ Imports System.Drawing.Imaging
 Imports PNML
 Imports PNMLImaging
 
-' Jobs 1-5: 001_PNMLImaging draws nets read from PNML files and hit-tests them.
+' 001_PNMLImaging draws nets read from PNML files and hit-tests them.
 Public Class DrawingTests
 
     Private Shared Function Load(name As String) As PNMLDocument

@@ -1,7 +1,7 @@
 Imports System.Linq
 Imports PNML
 
-''' <summary>Job 24: the VB page tree of 003 (YasFormsPlus.UserControls.NetTreeView).</summary>
+''' <summary>The VB page tree of 003 (YasFormsPlus.UserControls.NetTreeView).</summary>
 Public Class NetTreeViewTests
 
     Private Shared Function Shape(ByVal n As TreeNode) As String

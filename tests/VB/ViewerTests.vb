@@ -1,6 +1,6 @@
 Imports PNML
 
-' Job 13: a host puts a DiagramViewer on a form and shows a net read from a PNML file.
+' A host puts a DiagramViewer on a form and shows a net read from a PNML file.
 Public Class ViewerTests
 
     Private Shared Function Render(viewer As Control) As Bitmap
