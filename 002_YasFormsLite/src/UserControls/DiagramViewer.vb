@@ -256,7 +256,6 @@ Partial Public Class DiagramViewer
             Return
         End If
 
-        Dim newLTP As RectangleF
         Dim bbox As Rectangle = EditState.Net.ContentAsSelection.BoundingBox
         ' An empty net gets no scroll range and the origin is reset to (0,0).
         If bbox.IsEmpty Then
@@ -264,9 +263,7 @@ Partial Public Class DiagramViewer
             _leftTopAsPnml = PointF.Empty
             Return
         End If
-        Dim oldLTP As RectangleF = pnmlToMe(Drawing.MathByC.ToF(bbox))
-
-        Dim rect As RectangleF = oldLTP
+        Dim rect As RectangleF = pnmlToMe(Drawing.MathByC.ToF(bbox))
         ' Inflating the pixel bounding box by half the client size on each side lets every element
         ' be scrolled to the centre. With a width of 400 there is a 200 px margin left and right.
         Dim win As RectangleF = RectangleF.Inflate(rect, Drawing.MathByC.Half(Me.Width), Drawing.MathByC.Half(Me.Height))
@@ -276,14 +273,10 @@ Partial Public Class DiagramViewer
         Dim xact As RectangleF = RectangleF.Union(win, New RectangleF(PointF.Empty, Drawing.MathByC.ToF(Me.Size)))
 
 
-        newLTP = xact
-        Dim odb As Size = Size.Round(newLTP.Size)
+        AutoScrollMinSize = Size.Round(xact.Size)
         ' The scroll offset is the distance from the extent's left/top to the current origin, so a
         ' negative X of -150 becomes an offset of 150.
-        Dim tlo = New SizeF(-newLTP.X, -newLTP.Y)
-        Dim t As Size = Size.Round(tlo)
-        AutoScrollMinSize = odb
-        Me.autoScrollOffsetFromLeftTop = t
+        Me.autoScrollOffsetFromLeftTop = Size.Round(New SizeF(-xact.X, -xact.Y))
     End Sub
 
     Private Property autoScrollOffsetFromLeftTop() As Size
