@@ -93,9 +93,9 @@ Public Class PNMLImageExporterLite
     ''' lookup returns, possibly empty, is passed on.
     ''' </summary>
     Private Shared Function visioTemplateFullPathName(ByVal use2003 As Boolean) As String
-        Dim im = Installation.FullPathToInstalledFile(If(use2003, visio2003TemplateRelPathName, visio2002TemplateRelPathName))
-        If im <> "" Then
-            Return im
+        Dim fullPath = Installation.FullPathToInstalledFile(If(use2003, visio2003TemplateRelPathName, visio2002TemplateRelPathName))
+        If fullPath <> "" Then
+            Return fullPath
         Else
             Return Installation.FullPathToInstalledFile("..\" & If(use2003, visio2003TemplateRelPathName, visio2002TemplateRelPathName))
         End If

@@ -244,13 +244,13 @@ Partial Public Class DiagramViewer
         End Set
     End Property
     Private Sub updatePnmlOffset()
-        Dim asolt = autoScrollOffsetFromLeftTop
+        Dim scrollOffset = autoScrollOffsetFromLeftTop
         ' The pixel scroll difference is divided by the scale to get diagram units. At scale 2, a
         ' 40 px scroll moves LeftTopAsPnml by 20.
-        Me.LeftTopAsPnml = New PointF(LeftTopAsPnml.X + (asolt.Width - _prevASOFLT.Width) / DiagramScale.X, LeftTopAsPnml.Y + (asolt.Height - _prevASOFLT.Height) / DiagramScale.Y)
-        _prevASOFLT = asolt
+        Me.LeftTopAsPnml = New PointF(LeftTopAsPnml.X + (scrollOffset.Width - _prevScrollOffset.Width) / DiagramScale.X, LeftTopAsPnml.Y + (scrollOffset.Height - _prevScrollOffset.Height) / DiagramScale.Y)
+        _prevScrollOffset = scrollOffset
     End Sub
-    Private _prevASOFLT As Size
+    Private _prevScrollOffset As Size
     Private Sub updateAutoScrollParameters()
         If Not AutoSyncScroll Then
             Return
@@ -270,13 +270,13 @@ Partial Public Class DiagramViewer
 
         ' The union with the client rectangle keeps the scroll area at least as large as the
         ' visible area.
-        Dim xact As RectangleF = RectangleF.Union(win, New RectangleF(PointF.Empty, Drawing.MathByC.ToF(Me.Size)))
+        Dim extent As RectangleF = RectangleF.Union(win, New RectangleF(PointF.Empty, Drawing.MathByC.ToF(Me.Size)))
 
 
-        AutoScrollMinSize = Size.Round(xact.Size)
+        AutoScrollMinSize = Size.Round(extent.Size)
         ' The scroll offset is the distance from the extent's left/top to the current origin, so a
         ' negative X of -150 becomes an offset of 150.
-        Me.autoScrollOffsetFromLeftTop = Size.Round(New SizeF(-xact.X, -xact.Y))
+        Me.autoScrollOffsetFromLeftTop = Size.Round(New SizeF(-extent.X, -extent.Y))
     End Sub
 
     Private Property autoScrollOffsetFromLeftTop() As Size
@@ -298,7 +298,7 @@ Partial Public Class DiagramViewer
 
             ' The new offset becomes the baseline, so the next user scroll only adds its own pixel
             ' difference.
-            _prevASOFLT = Value
+            _prevScrollOffset = Value
 
             AddHandler Me.Scroll, AddressOf Me.DiagramViewer_Scroll
         End Set
@@ -320,19 +320,19 @@ Partial Public Class DiagramViewer
             pt.Offset(Grid.Offset.Width, Grid.Offset.Height)
             pt = Grid.Snapped(pt)
             sz = Grid.Size
-            Dim useP As New Pen(Me.ForeColor, GridLineWidth)
+            Dim gridPen As New Pen(Me.ForeColor, GridLineWidth)
             ' The positive checks prevent a zero or negative Step in the loops below.
             If sz.Height > 0 Then
                 For y As Integer = pt.Y To rct.Bottom Step sz.Height
-                    g.DrawLine(useP, rct.Left, y, rct.Right, y)
+                    g.DrawLine(gridPen, rct.Left, y, rct.Right, y)
                 Next
             End If
             If sz.Width > 0 Then
                 For x As Integer = pt.X To rct.Right Step sz.Width
-                    g.DrawLine(useP, x, rct.Top, x, rct.Bottom)
+                    g.DrawLine(gridPen, x, rct.Top, x, rct.Bottom)
                 Next
             End If
-            useP.Dispose()
+            gridPen.Dispose()
         End If
     End Sub
 
@@ -378,9 +378,9 @@ Partial Public Class DiagramViewer
     Private Sub drawUMLAD(ByVal g As System.Drawing.Graphics)
 
         Static umlCanvas As New PNMLImaging.GdiPlusCanvas
-        Static ummlPainter As New PNMLImaging.visitEPNMLAndDrawUMLActivityDiagram(umlCanvas)
+        Static umlPainter As New PNMLImaging.visitEPNMLAndDrawUMLActivityDiagram(umlCanvas)
         umlCanvas.Graphics = g
-        ummlPainter.visitNet(EditState.Net.Clone.ContentAsSelection.Net)
+        umlPainter.visitNet(EditState.Net.Clone.ContentAsSelection.Net)
     End Sub
 
     Public Overridable Function Applies(ByVal cmdname As String) As Boolean

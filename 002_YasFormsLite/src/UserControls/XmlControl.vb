@@ -50,7 +50,7 @@ Public Class XmlControl
         End Get
         Set(ByVal Value As XmlDocument)
             _xDoc = CType(Value.CloneNode(True), XmlDocument)
-            MyBase.Text = textFromXML
+            MyBase.Text = textFromXml
         End Set
     End Property
 
