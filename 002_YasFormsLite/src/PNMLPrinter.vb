@@ -223,7 +223,7 @@ Public Class PNMLPrinter
     Dim painter As PNMLImaging.visitEPNMLAndDraw
     ' Margin 650x900 and box 1300x600 give Min(0.5, 1.5) = 0.5. The 1-pixel floor avoids
     ' dividing by zero for a flat box.
-    Dim scaleFactor As Single = Math.Min(CType(e.MarginBounds.Width, Double) / d.Width, CType(e.MarginBounds.Height, Double) / d.Height)
+    Dim scaleFactor As Single = Math.Min(e.MarginBounds.Width / d.Width, e.MarginBounds.Height / d.Height)
     ' Only shrinks; a small net is printed at full size, never enlarged.
     If scaleFactor < 1 Then e.Graphics.ScaleTransform(scaleFactor, scaleFactor)
     e.Graphics.TranslateTransform(-bbox.Left, -bbox.Top)

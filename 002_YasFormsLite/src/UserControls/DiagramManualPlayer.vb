@@ -118,7 +118,7 @@ Partial Public Class DiagramManualPlayer
     'Provides the gameState for the manual game undo manager
     Private Function gameStateProvider() As IRestorable
         ' Undo snapshots cover the game state of the document of the net shown at that moment.
-        Return CType(EditState.Net, PNMLObject).Document.GameState
+        Return EditState.Net.Document.GameState
     End Function
 
     Private ReadOnly Property handgameUndoer() As IUndoManager
@@ -320,7 +320,7 @@ Partial Public Class DiagramManualPlayer
     Protected Overrides Sub reflectNetChanged(ByVal oldNet As PNMLNet, ByVal newNet As PNMLNet)
         ' Only a change of document rebuilds the game; moving between pages of one document keeps
         ' its state.
-        If CType(oldNet, PNMLObject).Document IsNot CType(newNet, PNMLObject).Document Then
+        If oldNet.Document IsNot newNet.Document Then
             resetGame()
         End If
         MyBase.reflectNetChanged(oldNet, newNet)

@@ -192,10 +192,10 @@ Partial Public Class DiagramViewer
     End Function
 
     Protected Function meToPnml(ByVal sz As SizeF) As SizeF
-        Return New SizeF(Convert.ToSingle(sz.Width / DiagramScale.X), Convert.ToSingle(sz.Height / DiagramScale.Y))
+        Return New SizeF(sz.Width / DiagramScale.X, sz.Height / DiagramScale.Y)
     End Function
     Private Function pnmlToMe(ByVal sz As SizeF) As SizeF
-        Return New SizeF(Convert.ToSingle(sz.Width * DiagramScale.X), Convert.ToSingle(sz.Height * DiagramScale.Y))
+        Return New SizeF(sz.Width * DiagramScale.X, sz.Height * DiagramScale.Y)
     End Function
 
     Private Function meToPnml(ByVal rect As RectangleF) As RectangleF

@@ -47,7 +47,7 @@ Public Class RoleFire
         lbTasks.Items.Clear()
 
         If Not _tasksProvider Is Nothing Then
-            For Each t As PNML.PNMLTask In CType(_tasksProvider(role), PNML.Collections.IPNMLTaskEnumerable)
+            For Each t As PNML.PNMLTask In _tasksProvider(role)
                 lbTasks.Items.Add(t)
             Next
         End If
