@@ -350,7 +350,7 @@ namespace YasFormsPlus.UserControls
 			}
 			else
 			{
-				tp = new TabPageWIthTextOf(ctrl);
+				tp = new TabPageWithTextOf(ctrl);
 				tp.Controls.Add(ctrl);
 				ctrl.Dock = DockStyle.Fill;
 			}
@@ -361,11 +361,11 @@ namespace YasFormsPlus.UserControls
 		{
 		}
 
-		class TabPageWIthTextOf : TabPage
+		class TabPageWithTextOf : TabPage
 		{
 			Control _ctrl;
 			
-			public TabPageWIthTextOf(Control ctrl)
+			public TabPageWithTextOf(Control ctrl)
 			{
 				_ctrl = ctrl;
 				Text = _ctrl.Text;
