@@ -74,9 +74,9 @@ namespace YasFormsPlus
 			FileDialogWithManagedFilter.FileProcessor saveAsEps = 
 				new FileDialogWithManagedFilter.FileProcessor(this.saveCurrentViewAsEps);
 			FileDialogWithManagedFilter.FileProcessor saveAsVdx =
-				new FileDialogWithManagedFilter.FileProcessor(delegate (string ftn, string path) { return saveAsVDX(path, false); });
+				new FileDialogWithManagedFilter.FileProcessor(delegate (string fileTypeName, string path) { return saveAsVDX(path, false); });
 			FileDialogWithManagedFilter.FileProcessor saveAsVdx2003 =
-				new FileDialogWithManagedFilter.FileProcessor(delegate(string ftn, string path) { return saveAsVDX(path, true); } );
+				new FileDialogWithManagedFilter.FileProcessor(delegate(string fileTypeName, string path) { return saveAsVDX(path, true); } );
 			this.AddProcessor("Encapsulated PostScript", saveAsEps, "eps");
 			this.AddProcessor("Visio 2002 document", saveAsVdx, "vdx");
 			this.AddProcessor("Visio 2003 document", saveAsVdx2003, "vdx");
@@ -88,12 +88,12 @@ namespace YasFormsPlus
 		/// </summary>
 		private static string visioTemplateFullPathName(bool use2003)
 		{
-			string fn;
-			if (use2003) fn = visio2003TemplateRelPathName; else fn = visio2002TemplateRelPathName;
-			string fpn;
-			fpn = PNMLUtilities.Installation.FullPathToInstalledFile(fn);
-			if (fpn != "") return fpn;
-			return PNMLUtilities.Installation.FullPathToInstalledFile("..\\" + fn);
+			string relPathName;
+			if (use2003) relPathName = visio2003TemplateRelPathName; else relPathName = visio2002TemplateRelPathName;
+			string fullPathName;
+			fullPathName = PNMLUtilities.Installation.FullPathToInstalledFile(relPathName);
+			if (fullPathName != "") return fullPathName;
+			return PNMLUtilities.Installation.FullPathToInstalledFile("..\\" + relPathName);
 		}
 
 		private bool saveAsVDX(string fileName, bool use2003)
