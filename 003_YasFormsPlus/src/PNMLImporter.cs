@@ -65,25 +65,25 @@ namespace YasFormsPlus
 		/// This instance is shared by all importers and created on first use. After a failed
 		/// creation it stays null, so each later access tries again and repeats the warning.
 		/// </summary>
-		private static PNMLUtilities.IXMLFilter bpmn2pnmlTranslator_b2pt = null;
+		private static PNMLUtilities.IXMLFilter _bpmn2pnmlTranslator = null;
 
 		private static IXMLFilter bpmn2pnmlTranslator
 		{
 			get
 			{
-				if (bpmn2pnmlTranslator_b2pt == null) 
+				if (_bpmn2pnmlTranslator == null) 
 				{ 
 					try
 					{
-						bpmn2pnmlTranslator_b2pt = new Translator();
+						_bpmn2pnmlTranslator = new Translator();
 					} 
 					catch (Exception) 
 					{
 						MessageBox.Show("Warning: due to an installation problem, BPMN import will not be available.", "Installation error", MessageBoxButtons.OK);
-						bpmn2pnmlTranslator_b2pt = null;
+						_bpmn2pnmlTranslator = null;
 					}
 				}
-				return bpmn2pnmlTranslator_b2pt;
+				return _bpmn2pnmlTranslator;
 			}
 		}
 
