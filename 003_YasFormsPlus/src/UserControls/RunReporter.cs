@@ -564,11 +564,11 @@ public class RunReporter : UserControl
 				lbWarningNoReport.Text="The case list is empty.";
 		}
 		displayTablifiedGameReport(this._latestReportOnResources,this.dgReportOnResources);
-		bool auxBool=
+		bool aggregatedShown=
 			displayTablifiedGameReport(this._latestReportAggregated,this.dgReportAggregated);
 		// Messages are checked in order and later ones overwrite earlier ones, so an
 		// aggregated-table message hides a case-list message.
-		if(!auxBool||_latestReportAggregated==null)
+		if(!aggregatedShown||_latestReportAggregated==null)
 			lbWarningNoReport.Text="No simulation report is available to show.";
 		else
 		{
