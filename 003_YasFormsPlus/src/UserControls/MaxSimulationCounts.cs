@@ -279,7 +279,7 @@ namespace YasFormsPlus.UserControls
 			{
 				// The format shows up to two decimals and drops trailing zeros. For example,
 				// 12.345 is shown as "12.35" and 40.0 as "40".
-				nudMaxTime.Text = ((double)(MaxTime.Value)).ToString ("#######0.##");
+				nudMaxTime.Text = MaxTime.Value.ToString ("#######0.##");
 				// All three radio buttons share one group box, so checking this one unchecks the
 				// others. Their CheckedChanged handlers then clear IsDefined on the other limits.
 				rbMaxTime.Checked = true;   
@@ -300,7 +300,7 @@ namespace YasFormsPlus.UserControls
 			if (MaxNrCasesGenerated.IsDefined)
 			{
 				// The value is an int, so the ".##" part of the format never adds digits.
-				nudMaxNrCasesGenerated.Text = ((int)MaxNrCasesGenerated.Value).ToString("#######0.##");
+				nudMaxNrCasesGenerated.Text = MaxNrCasesGenerated.Value.ToString("#######0.##");
 				rbMaxNrCasesGenerated.Checked = true;   
 			} 
 			else 
@@ -318,7 +318,7 @@ namespace YasFormsPlus.UserControls
 		{
 			if (MaxNrCasesCompleted.IsDefined)
 			{
-				nudMaxNrCasesCompleted.Text = ((int)MaxNrCasesCompleted.Value).ToString("#######0.##");
+				nudMaxNrCasesCompleted.Text = MaxNrCasesCompleted.Value.ToString("#######0.##");
 				rbMaxNrCasesCompleted.Checked = true;   
 			} 
 			else 

@@ -28,7 +28,7 @@ namespace YasFormsPlus.UserControls
 			InitializeComponent();
 
 			// The default constructor always starts with a general report tab.
-			this.Add((Control)new reportTabGeneral());
+			this.Add(new reportTabGeneral());
        }
 
 		/// <summary> 
