@@ -615,19 +615,19 @@ public class RunReporter : UserControl
 			{
 				// Heights use integer division. For example, a height of 328 gives 109 to each of
 				// two panels, and the case list fills the rest.
-				this.gbReportAggregated.Height=System.Convert.ToInt32(this.pnReports.Height/3);
-				this.gbReportResources.Height=System.Convert.ToInt32(this.pnReports.Height/3);
+				this.gbReportAggregated.Height=this.pnReports.Height/3;
+				this.gbReportResources.Height=this.pnReports.Height/3;
 			}
 			else
 			{
-				this.gbReportAggregated.Height=System.Convert.ToInt32(this.pnReports.Height/2);
+				this.gbReportAggregated.Height=this.pnReports.Height/2;
 			}
 		}
 		else
 		{
 			if(this.gbReportResources.Visible)
 			{
-				this.gbReportAggregated.Height=System.Convert.ToInt32(this.pnReports.Height/2);
+				this.gbReportAggregated.Height=this.pnReports.Height/2;
 			}
 			else
 			{
