@@ -140,7 +140,7 @@ Public Class NetTreeView
         End If
         If Not _netNameProvider Is Nothing Then
             nt = CType(e.Node.Tag, PNMLNet)
-            _netNameProvider.Invoke(CType(nt, PNMLObject).Id, CType(nt, PNMLObject).Name)
+            _netNameProvider.Invoke(nt.Id, nt.Name)
         End If
     End Sub
 
@@ -160,7 +160,7 @@ Public Class NetTreeView
                 If Not _netNameProvider Is Nothing Then
                     nt = CType(e.Node.Tag, PNMLNet)
                     nt.Name = e.Label
-                    _netNameProvider.Invoke(CType(nt, PNMLObject).Id, e.Label)
+                    _netNameProvider.Invoke(nt.Id, e.Label)
                 End If
         End Select
     End Sub
