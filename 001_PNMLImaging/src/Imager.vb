@@ -20,10 +20,10 @@ Public Module Imager
       ' translate so top of net is at top of bitmap
 
       g.ScaleTransform(scale, scale)
-      Dim bndindBox As Rectangle = net.ContentAsSelection.BoundingBoxMargined()
+      Dim boundingBox As Rectangle = net.ContentAsSelection.BoundingBoxMargined()
       ' TranslateTransform prepends, so points are shifted first and scaled second. With Left =
       ' 100 and scale 2, x = 150 becomes 50 and then 100.
-      g.TranslateTransform(-bndindBox.Left, -bndindBox.Top)
+      g.TranslateTransform(-boundingBox.Left, -boundingBox.Top)
 
       ' The visitors get a copy, so anything they change does not reach the caller's net.
       Dim netClone As PNMLNet = net.Clone()
@@ -44,10 +44,10 @@ Public Module Imager
    ''' <remarks>Bitmaps are fixed resolution.</remarks>
    Public Function BitmapWithNet(ByVal net As PNMLNet, ByVal useUmlAD As Boolean, ByVal scale As Single) As Bitmap
 
-      Dim bndindBox As Rectangle = net.ContentAsSelection.BoundingBoxMargined()
+      Dim boundingBox As Rectangle = net.ContentAsSelection.BoundingBoxMargined()
       ' The pixel size is the margined box times scale. For example, 200x100 at scale 1.5 gives
       ' 300x150.
-      Dim newBoxSize As New SizeF(bndindBox.Width * scale, bndindBox.Height * scale)
+      Dim newBoxSize As New SizeF(boundingBox.Width * scale, boundingBox.Height * scale)
       Dim bitmapSize As Size = Size.Round(newBoxSize)
 
       ' An empty net gives no bitmap.
@@ -84,10 +84,10 @@ Public Module Imager
    ''' <remarks>Metafiles are linescaleable images.</remarks>
    Public Function MetaFileWithNet(ByVal net As PNMLNet, ByVal useUmlAD As Boolean, ByVal scale As Single) As Metafile
 
-      Dim bndindBox As Rectangle = net.ContentAsSelection.BoundingBoxMargined()
+      Dim boundingBox As Rectangle = net.ContentAsSelection.BoundingBoxMargined()
       ' make a bitmap only to get the resolution reference
 
-      Dim newBoxSize As New SizeF(bndindBox.Width * scale, bndindBox.Height * scale)
+      Dim newBoxSize As New SizeF(boundingBox.Width * scale, boundingBox.Height * scale)
       Dim bitmapSize As Size = Size.Round(newBoxSize)
 
       ' make big enough for the entire drawing; an empty net gives no metafile

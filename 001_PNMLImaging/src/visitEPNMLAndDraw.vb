@@ -13,7 +13,7 @@ Partial Public MustInherit Class visitEPNMLAndDraw
     Inherits PNML.visitEPNML
 
 
-    Protected Enum Shape ' for the method AttChmentPoint
+    Protected Enum Shape ' for the method AttachmentPoint
         none = 0
         circle = 1
         rectangle = 2
@@ -169,11 +169,11 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         ' capacity channel.
         If elem.IsStore Then Return Features.DrawStores.Value
 
-        Dim prset As PNML.Collections.IPNMLTransitionsRO = elem.Preset
-        If prset.IsEmpty Then Return Features.DrawBeginAndEndChannels.Value
+        Dim preset As PNML.Collections.IPNMLTransitionsRO = elem.Preset
+        If preset.IsEmpty Then Return Features.DrawBeginAndEndChannels.Value
         Dim postset As PNML.Collections.IPNMLTransitionsRO = elem.Postset
         If postset.IsEmpty Then Return Features.DrawBeginAndEndChannels.Value
-        If prset.IsSingleton AndAlso postset.IsSingleton Then
+        If preset.IsSingleton AndAlso postset.IsSingleton Then
             If elem.CapacityFor IsNot Nothing Then Return Features.DrawCapacityChannels.Value
             Return Features.DrawOneToOneChannels.Value
         End If
