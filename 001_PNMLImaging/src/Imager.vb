@@ -15,8 +15,8 @@ Public Module Imager
       ' Static locals are built once and reused by every call. Both visitors share this canvas,
       ' whose Graphics is replaced on each call.
       Static gdipcanvas As New GdiPlusCanvas
-      Static uapvisitor As New visitEPNMLAndDrawUMLActivityDiagram(gdipcanvas)
-      Static ppvisitor As New visitEPNMLAndDrawPetrinet(gdipcanvas)
+      Static umlVisitor As New visitEPNMLAndDrawUMLActivityDiagram(gdipcanvas)
+      Static petrinetVisitor As New visitEPNMLAndDrawPetrinet(gdipcanvas)
       ' translate so top of net is at top of bitmap
 
       g.ScaleTransform(scale, scale)
@@ -30,9 +30,9 @@ Public Module Imager
       ' canvas is set up to draw for GdiPlus/BasicGraphics
       gdipcanvas.Graphics = g
       If useUmlAd Then
-         uapvisitor.visitNet(netClone)
+         umlVisitor.visitNet(netClone)
       Else
-         ppvisitor.visitNet(netClone)
+         petrinetVisitor.visitNet(netClone)
       End If
    End Sub
 
