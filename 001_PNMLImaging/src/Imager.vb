@@ -2,7 +2,6 @@ Imports System.Drawing
 Imports System.Drawing.Drawing2D
 Imports System.Drawing.Imaging
 Imports PNML
-Imports PNML.PNTypes
 
 ''' <summary>
 ''' Module to generate an image of a Petri Net in a PNMLNet
