@@ -910,22 +910,22 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         If name = "" Then Return
         Static measurementFormat As New System.Drawing.StringFormat(StringFormatFlags.MeasureTrailingSpaces)
         Dim nameSize As SizeF = Canvas.MeasureString(name, RegularFont, Integer.MaxValue, measurementFormat)
-        Dim arcs() As PointF = pointsToConnect(arc, Features.DrawArcsAsSplines.Value)
+        Dim pts() As PointF = pointsToConnect(arc, Features.DrawArcsAsSplines.Value)
         ' With an even point count the label sits at the midpoint of the middle segment, in
         ' that segment's direction. With an odd count it sits on the middle point, using the
         ' average of the two adjacent segment directions. For example, 4 points use the
         ' segment between points 1 and 2, and 3 points use point 1. At least two points are
         ' needed, or middle - 1 becomes negative.
-        middle = CType(Math.Floor(arcs.Length / 2), Integer)
+        middle = CType(Math.Floor(pts.Length / 2), Integer)
         Dim namePt As PointF
-        If arcs.Length = 2 * middle Then
+        If pts.Length = 2 * middle Then
             ' find (average of neighbours), angle (between neighbours)
-            namePt = Drawing.MathByC.Avg(arcs(middle - 1), arcs(middle))
-            ang = Math.Atan2(arcs(middle).Y - arcs(middle - 1).Y, arcs(middle).X - arcs(middle - 1).X)
+            namePt = Drawing.MathByC.Avg(pts(middle - 1), pts(middle))
+            ang = Math.Atan2(pts(middle).Y - pts(middle - 1).Y, pts(middle).X - pts(middle - 1).X)
         Else
-            namePt = arcs(middle)
-            Dim ang1 As Double = Math.Atan2(arcs(middle).Y - arcs(middle - 1).Y, arcs(middle).X - arcs(middle - 1).X)
-            Dim ang2 As Double = Math.Atan2(arcs(middle + 1).Y - arcs(middle).Y, arcs(middle + 1).X - arcs(middle).X)
+            namePt = pts(middle)
+            Dim ang1 As Double = Math.Atan2(pts(middle).Y - pts(middle - 1).Y, pts(middle).X - pts(middle - 1).X)
+            Dim ang2 As Double = Math.Atan2(pts(middle + 1).Y - pts(middle).Y, pts(middle + 1).X - pts(middle).X)
             ang = ang2 / 2 + ang1 / 2
             ' Atan2 angles wrap at ±π. When the two directions differ by more than π, their
             ' plain average points the opposite way, so it is turned by π.
@@ -936,20 +936,20 @@ Partial Public MustInherit Class visitEPNMLAndDraw
                     ang += Math.PI
                 End If
             End If
-            ' pin1 is the turn in half turns, in (-2, 2). A turn in [-2π, -π) or [0, π), or
+            ' halfTurns is ang2 - ang1 in half turns, in (-2, 2). A turn in [-2π, -π) or [0, π), or
             ' exactly π, keeps ang; any other turn flips it by π. This decides on which side
             ' of the bend the label lands.
-            Dim pin1 As Double = (ang2 - ang1) / Math.PI
-            Dim floorPin As Double = Math.Floor(pin1)
-            Dim tern1 As Boolean
-            If floorPin = -2 OrElse floorPin = 0 Then
-                tern1 = False
-            ElseIf pin1 = 1 Then
-                tern1 = False
+            Dim halfTurns As Double = (ang2 - ang1) / Math.PI
+            Dim flooredHalfTurns As Double = Math.Floor(halfTurns)
+            Dim flip As Boolean
+            If flooredHalfTurns = -2 OrElse flooredHalfTurns = 0 Then
+                flip = False
+            ElseIf halfTurns = 1 Then
+                flip = False
             Else
-                tern1 = True
+                flip = True
             End If
-            If tern1 Then
+            If flip Then
                 If ang > 0 Then
                     ang -= Math.PI
                 Else
@@ -957,7 +957,7 @@ Partial Public MustInherit Class visitEPNMLAndDraw
                 End If
             End If
         End If
-        ' Since invffAngle is 3π/2 - ang, the offset below equals (sin ang · w/2, -cos ang ·
+        ' Since offsetAngle is 3π/2 - ang, the offset below equals (sin ang · w/2, -cos ang ·
         ' h/2), pushing the label sideways, perpendicular to the arc at namePt. For example,
         ' an arc heading right (ang 0) puts the label centre h/2 above namePt, and an arc
         ' heading down (ang π/2) puts it w/2 to the right.
