@@ -986,10 +986,10 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         ' Text wraps at three times the node width.
         Dim sz As SizeF = Canvas.MeasureString(nodeName, RegularFont, 3 * node.Width, measurementFormat)
         Dim arrowLen As Integer = 3
-        ' underpt is the candidate above the node and overpt the one below; each keeps a
+        ' abovept and belowpt sit above and below the node; each keeps a
         ' 3-pixel gap (arrowLen).
-        Dim underpt As PointF = New PointF(node.cX - sz.Width / 2, node.Top - sz.Height - arrowLen)
-        Dim overpt As PointF = New PointF(node.cX - sz.Width / 2, node.Bottom + arrowLen)
+        Dim abovept As PointF = New PointF(node.cX - sz.Width / 2, node.Top - sz.Height - arrowLen)
+        Dim belowpt As PointF = New PointF(node.cX - sz.Width / 2, node.Bottom + arrowLen)
         Dim leftpt As PointF = New PointF(node.Left - sz.Width - arrowLen, node.cY - sz.Height / 2)
         Dim rightpt As PointF = New PointF(node.Right + arrowLen, node.cY - sz.Height / 2)
 
@@ -1003,7 +1003,7 @@ Partial Public MustInherit Class visitEPNMLAndDraw
 
 
         ' Ordering is ok (more intuitive).
-        For Each pt As PointF In New PointF() {overpt, underpt, leftpt, rightpt}
+        For Each pt As PointF In New PointF() {belowpt, abovept, leftpt, rightpt}
             Dim pinLoad As Integer = 0
             Dim pinRect As New Rectangle(New Point(Convert.ToInt32(pt.X), Convert.ToInt32(pt.Y)), sz.ToSize())
             For Each arc As PNML.PNMLArc In assocArcs
