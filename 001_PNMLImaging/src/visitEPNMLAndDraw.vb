@@ -1219,27 +1219,27 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         Dim _X As Integer = rect.X + hw
         Dim hh As Integer = Convert.ToInt32(rect.Height / 2)
         Dim _Y As Integer = rect.Y + hh
-        Dim W_8, H_8 As Integer
+        Dim diagonalX, diagonalY As Integer
         Select Case attachShape
             ' A quarter of width and height reaches the middle of a diamond edge. For example,
             ' a 40 x 40 diamond centred at (100, 100) has northEast at (110, 90), midway
             ' between the north vertex (100, 80) and the east vertex (120, 100).
             Case Shape.diamond
-                W_8 = Convert.ToInt32(rect.Width / 4)
-                H_8 = Convert.ToInt32(rect.Height / 4)
+                diagonalX = Convert.ToInt32(rect.Width / 4)
+                diagonalY = Convert.ToInt32(rect.Height / 4)
             ' √2/4 of the size equals the radius times cos 45°, so the diagonal points lie on
             ' the circle. For example, width 40 gives round(14.14) = 14, against an exact 20 ·
             ' 0.707 = 14.1.
             Case Shape.circle
-                W_8 = Convert.ToInt32(Math.Sqrt(2) * rect.Width / 4)
-                H_8 = Convert.ToInt32(Math.Sqrt(2) * rect.Height / 4)
+                diagonalX = Convert.ToInt32(Math.Sqrt(2) * rect.Width / 4)
+                diagonalY = Convert.ToInt32(Math.Sqrt(2) * rect.Height / 4)
             ' For a rectangle the diagonal directions land exactly on the corners.
             Case Shape.rectangle
-                W_8 = hw
-                H_8 = hh
+                diagonalX = hw
+                diagonalY = hh
             Case Else
-                W_8 = hw
-                H_8 = hh
+                diagonalX = hw
+                diagonalY = hh
         End Select
 
         Dim attachPt As New Point
@@ -1248,13 +1248,13 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         ' attachment point getters treat as unset and replace by the node centre.
         Select Case attachmentDirection
             Case "north" : attachPt.X = _X : attachPt.Y = _Y - hh
-            Case "northEast" : attachPt.X = _X + W_8 : attachPt.Y = _Y - H_8
+            Case "northEast" : attachPt.X = _X + diagonalX : attachPt.Y = _Y - diagonalY
             Case "east" : attachPt.X = _X + hw : attachPt.Y = _Y
-            Case "southEast" : attachPt.X = _X + W_8 : attachPt.Y = _Y + H_8
+            Case "southEast" : attachPt.X = _X + diagonalX : attachPt.Y = _Y + diagonalY
             Case "south" : attachPt.X = _X : attachPt.Y = _Y + hh
-            Case "southWest" : attachPt.X = _X - W_8 : attachPt.Y = _Y + H_8
+            Case "southWest" : attachPt.X = _X - diagonalX : attachPt.Y = _Y + diagonalY
             Case "west" : attachPt.X = _X - hw : attachPt.Y = _Y
-            Case "northWest" : attachPt.X = _X - W_8 : attachPt.Y = _Y - H_8
+            Case "northWest" : attachPt.X = _X - diagonalX : attachPt.Y = _Y - diagonalY
         End Select
         Return attachPt
     End Function
