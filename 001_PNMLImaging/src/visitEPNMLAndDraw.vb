@@ -753,26 +753,26 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         Dim arcLen As Single = CType(showRad / arcRad * bendRadius, Single)
 
         Dim diag As Single = Drawing.MathByC.LengthF(Drawing.MathByC.MinF(pEnd2, pThis))
-        Dim pollEnd1 As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(CType(arcLen / diag, Single), Drawing.MathByC.MinF(pEnd2, pThis)))
-        Dim arcCRectF As New RectangleF(CType(pollEnd1.X - bendRadius, Single), CType(pollEnd1.Y - bendRadius, Single),
+        Dim circleCenter As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(CType(arcLen / diag, Single), Drawing.MathByC.MinF(pEnd2, pThis)))
+        Dim arcCRectF As New RectangleF(CType(circleCenter.X - bendRadius, Single), CType(circleCenter.Y - bendRadius, Single),
             2 * bendRadius, 2 * bendRadius)
         Return arcCRectF
     End Function
     Private Shared Function addRoundedBend(ByVal pPrev As PointF, ByVal pThis As PointF, ByVal pNext As PointF, ByVal path As GraphicsPath, ByVal presentEnd As PointF) As PointF
-        Dim p2p3 As PointF = Drawing.MathByC.MinF(pPrev, pThis)
-        Dim p2p1 As PointF = Drawing.MathByC.MinF(pNext, pThis)
-        Dim angLine1 As Single = Drawing.MathByC.AngleF(p2p3)
-        Dim angLine2 As Single = Drawing.MathByC.AngleF(p2p1)
+        Dim toPrev As PointF = Drawing.MathByC.MinF(pPrev, pThis)
+        Dim toNext As PointF = Drawing.MathByC.MinF(pNext, pThis)
+        Dim angLine1 As Single = Drawing.MathByC.AngleF(toPrev)
+        Dim angLine2 As Single = Drawing.MathByC.AngleF(toNext)
         Dim angleBetweenLines As Single = angLine2 - angLine1
         Dim angleAttachLine As Single = 0.5F * angleBetweenLines
 
         ' Each cut point lies bendRadius / tan(half the angle between the legs) from pThis,
         ' measured along the leg towards pPrev or pNext. The corner is replaced by a straight
         ' segment from first to last.
-        Dim tangentOfAngleAttachLine As Single = CType(bendRadius / Math.Abs(Math.Tan(CType(angleAttachLine, [Double]))), Single)
+        Dim cutDistance As Single = CType(bendRadius / Math.Abs(Math.Tan(CType(angleAttachLine, [Double]))), Single)
 
-        Dim first As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(tangentOfAngleAttachLine / Drawing.MathByC.LengthF(p2p3), p2p3))
-        Dim last As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(tangentOfAngleAttachLine / Drawing.MathByC.LengthF(p2p1), p2p1))
+        Dim first As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(cutDistance / Drawing.MathByC.LengthF(toPrev), toPrev))
+        Dim last As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(cutDistance / Drawing.MathByC.LengthF(toNext), toNext))
         ' presentEnd is where the previous bend ended, so consecutive bends chain into one
         ' polyline, and last becomes the next presentEnd.
         path.AddLines(New PointF() {presentEnd, first, last})
