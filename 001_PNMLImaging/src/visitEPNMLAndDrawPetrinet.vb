@@ -257,8 +257,8 @@ Public Class visitEPNMLAndDrawPetrinet
 		d = Convert.ToInt32(sz / 4.0)
 
 		Dim sf As StringFormat
-		Dim y As Integer
-		Dim format As String
+		Dim fontHeight As Integer
+		Dim countText As String
 
 		' One to nine tokens are laid out as dots on a 3 x 3 grid with step d. Any other
 		' count, including a negative one, is written as a number centred on the node.
@@ -318,14 +318,14 @@ Public Class visitEPNMLAndDrawPetrinet
 				Me.drawTokenAt(New Point(center.X + d, center.Y), myColor)
 				Me.drawTokenAt(New Point(center.X + d, center.Y + d), myColor)
 			Case Else
-				format = CStr(nrTokens)
+				countText = CStr(nrTokens)
 
-				y = Convert.ToInt32(visitEPNMLAndDraw.RegularFont.Height)
+				fontHeight = Convert.ToInt32(visitEPNMLAndDraw.RegularFont.Height)
 				sf = New StringFormat
 				sf.Alignment = StringAlignment.Center
 
 				' Shifted up by half the font height to centre the number vertically.
-				Canvas.DrawString(visitEPNMLAndDraw.RegularFont, center.X, center.Y - Convert.ToInt32(y / 2.0), format, myColor, sf)
+				Canvas.DrawString(visitEPNMLAndDraw.RegularFont, center.X, center.Y - Convert.ToInt32(fontHeight / 2.0), countText, myColor, sf)
 		End Select
 	End Sub
 	Private Sub drawTokenAt(ByVal center As Point, ByVal myColor As Color)
