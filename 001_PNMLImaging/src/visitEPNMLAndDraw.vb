@@ -271,7 +271,7 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         ' DrawOneToOneTransitions is set, and all others are shown.
         If PNML.DefaultConfiguration.Features.NetsAppearTimeless.Value Then Return True
         ' Not if net processes time, simple check :
-        Dim ret = Not ((DirectCast(elem, PNML.PNMLNode)).InputArcsWithVirtual.IsSingleton AndAlso (DirectCast(elem, PNML.PNMLNode)).OutputArcsWithVirtual.IsSingleton) OrElse _
+        Dim ret = Not (elem.InputArcsWithVirtual.IsSingleton AndAlso elem.OutputArcsWithVirtual.IsSingleton) OrElse _
             Features.DrawOneToOneTransitions.Value
         Return ret
     End Function
@@ -327,8 +327,8 @@ Partial Public MustInherit Class visitEPNMLAndDraw
             ' from the top centre and is rotated 45° clockwise (y grows downwards) about that
             ' point. For a 40 x 40 node at (0, 0), its corners become about (20, 0), (40, 20),
             ' (20, 40) and (0, 20), filling the node's bounds.
-            xForm.RotateAt(45, New PointF(Convert.ToInt32(node.Left + node.Width / 2), CInt(node.Top)), MatrixOrder.Append)
-            gPath.AddRectangle(New Rectangle(Convert.ToInt32(node.Left + node.Width / 2), CInt(node.Top), Convert.ToInt32(node.Width / System.Math.Sqrt(2)), CInt(node.Height / System.Math.Sqrt(2))))
+            xForm.RotateAt(45, New PointF(Convert.ToInt32(node.Left + node.Width / 2), node.Top), MatrixOrder.Append)
+            gPath.AddRectangle(New Rectangle(Convert.ToInt32(node.Left + node.Width / 2), node.Top, Convert.ToInt32(node.Width / System.Math.Sqrt(2)), CInt(node.Height / System.Math.Sqrt(2))))
         Else
             gPath.AddRectangle(New Rectangle(node.Left, node.Top, node.Width, node.Height))
         End If
@@ -483,8 +483,8 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         ' This must stay the same diamond construction as NodeHitTest. Only its axis-aligned
         ' bounds are returned, so containment and overlap treat a diamond as its bounding box.
         If TypeOf node Is PNML.PNMLTransition AndAlso DirectCast(node, PNML.PNMLTransition).IsXor Then
-            xForm.RotateAt(45, New PointF(Convert.ToInt32(node.Left + node.Width / 2), CInt(node.Top)), MatrixOrder.Append)
-            gPath.AddRectangle(New Rectangle(Convert.ToInt32(node.Left + node.Width / 2), CInt(node.Top), Convert.ToInt32(node.Width / System.Math.Sqrt(2)), CInt(node.Height / System.Math.Sqrt(2))))
+            xForm.RotateAt(45, New PointF(Convert.ToInt32(node.Left + node.Width / 2), node.Top), MatrixOrder.Append)
+            gPath.AddRectangle(New Rectangle(Convert.ToInt32(node.Left + node.Width / 2), node.Top, Convert.ToInt32(node.Width / System.Math.Sqrt(2)), CInt(node.Height / System.Math.Sqrt(2))))
         Else
             gPath.AddRectangle(New Rectangle(node.Left, node.Top, node.Width, node.Height))
         End If
@@ -683,10 +683,10 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         ' computed once for this pass and points from an earlier layout are not reused.
         _nodesWithAttachmentPointsCalculated.Clear()
         ' Every element is drawn before any name, so labels lie on top of all nodes and arcs.
-        For Each elem As PNML.PNMLNetElement In CType(sel, PNML.IPNMLSelectionRO).NodesThenArcsWithVirtual()
+        For Each elem As PNML.PNMLNetElement In sel.NodesThenArcsWithVirtual()
             elem.Accept(Me)
         Next
-        For Each elem As PNML.PNMLNetElement In CType(sel, PNML.IPNMLSelectionRO).NodesThenArcsWithVirtual()
+        For Each elem As PNML.PNMLNetElement In sel.NodesThenArcsWithVirtual()
             DrawName(elem) ' dispense by testing visibility in visit-methods.
         Next
     End Sub
@@ -697,7 +697,7 @@ Partial Public MustInherit Class visitEPNMLAndDraw
     End Sub
 
     Public Overrides Sub visitComment(ByVal comment As PNML.PNMLComment)
-        Dim style As ConnectorStyle = StyleToUse(CType(comment, PNML.PNMLNode))
+        Dim style As ConnectorStyle = StyleToUse(comment)
         Dim fillColor As Color = fillToUse(comment)
         Canvas.DrawFilledRectangle(fillColor, comment.Bounds)
         Canvas.DrawRectangle(style, comment.Bounds)
@@ -714,7 +714,7 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         Dim rect As Rectangle = inPage.Bounds
         ' Fill and outline share InPageCornerRadius, so the outline follows the filled shape.
         Canvas.DrawFilledRoundRect(fillToUse(inPage), rect, InPageCornerRadius)
-        Canvas.DrawRoundRect(StyleToUse(CType(inPage, PNML.PNMLNode)), rect, InPageCornerRadius)
+        Canvas.DrawRoundRect(StyleToUse(inPage), rect, InPageCornerRadius)
     End Sub
 
     Protected Function SourceAttachmentPoint(ByVal arc As PNML.PNMLArc) As Point
@@ -746,15 +746,15 @@ Partial Public MustInherit Class visitEPNMLAndDraw
     Private Shared Function circleRectF(ByVal pPrev As PointF, ByVal pThis As PointF, ByVal pNext As PointF) As RectangleF
         Dim showRad As Single = Drawing.MathByC.LengthF(Drawing.MathByC.MinF(pPrev, pThis))
         Dim showLen As Single = Drawing.MathByC.LengthF(Drawing.MathByC.MinF(pNext, pThis))
-        Dim pEnd1 As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(CType(showRad / showLen, Single), Drawing.MathByC.MinF(pNext, pThis)))
+        Dim pEnd1 As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(showRad / showLen, Drawing.MathByC.MinF(pNext, pThis)))
         Dim pEnd2 As PointF = Drawing.MathByC.Avg(pPrev, pEnd1)
 
         Dim arcRad As Single = Drawing.MathByC.LengthF(Drawing.MathByC.MinF(pPrev, pEnd2))
-        Dim arcLen As Single = CType(showRad / arcRad * bendRadius, Single)
+        Dim arcLen As Single = showRad / arcRad * bendRadius
 
         Dim diag As Single = Drawing.MathByC.LengthF(Drawing.MathByC.MinF(pEnd2, pThis))
-        Dim circleCenter As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(CType(arcLen / diag, Single), Drawing.MathByC.MinF(pEnd2, pThis)))
-        Dim arcCRectF As New RectangleF(CType(circleCenter.X - bendRadius, Single), CType(circleCenter.Y - bendRadius, Single),
+        Dim circleCenter As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(arcLen / diag, Drawing.MathByC.MinF(pEnd2, pThis)))
+        Dim arcCRectF As New RectangleF(circleCenter.X - bendRadius, circleCenter.Y - bendRadius,
             2 * bendRadius, 2 * bendRadius)
         Return arcCRectF
     End Function
@@ -769,7 +769,7 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         ' Each cut point lies bendRadius / tan(half the angle between the legs) from pThis,
         ' measured along the leg towards pPrev or pNext. The corner is replaced by a straight
         ' segment from first to last.
-        Dim cutDistance As Single = CType(bendRadius / Math.Abs(Math.Tan(CType(angleAttachLine, [Double]))), Single)
+        Dim cutDistance As Single = CType(bendRadius / Math.Abs(Math.Tan(angleAttachLine)), Single)
 
         Dim first As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(cutDistance / Drawing.MathByC.LengthF(toPrev), toPrev))
         Dim last As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(cutDistance / Drawing.MathByC.LengthF(toNext), toNext))

@@ -188,7 +188,7 @@ Public Class visitEPNMLAndDrawPetrinet
 
 		' Places the text's top half its measured height above the centre point, then one
 		' pixel lower.
-		Canvas.DrawString(text, font, Canvas.DefaultFillColor, CSng(center.X), center.Y - (realLineHeight / 2) + 1, format)
+		Canvas.DrawString(text, font, Canvas.DefaultFillColor, center.X, center.Y - (realLineHeight / 2) + 1, format)
 	End Sub
 
 	''' <param name="text">Text to draw</param>
@@ -228,16 +228,16 @@ Public Class visitEPNMLAndDrawPetrinet
 		' The circle is 2 * entrySize across, centred at (cX - entrySize/2, cY - entrySize/2);
 		' e.g. a 60 x 48 page gives entrySize 8 and a circle of radius 8 centred at (cX - 4,
 		' cY - 4).
-		Canvas.DrawEllipse(scaledCS, CSng(page.cX - (entrySize * 3 / 2)), CSng(page.cY - (entrySize * 3 / 2)), CSng(2 * entrySize), CSng(2 * entrySize))
+		Canvas.DrawEllipse(scaledCS, page.cX - (entrySize * 3 / 2), page.cY - (entrySize * 3 / 2), 2 * entrySize, 2 * entrySize)
 
 		' Moving entrySize / sqrt(2) along both axes reaches the point at 45 degrees on the
 		' circle's rim, because the radius is entrySize.
 		xOffset = CSng(entrySize / Math.Sqrt(2))
-		center = New PointF(CSng(page.cX - (entrySize * 1 / 2) + xOffset), CSng(page.cY - (entrySize * 1 / 2) + xOffset))
+		center = New PointF(page.cX - (entrySize * 1 / 2) + xOffset, page.cY - (entrySize * 1 / 2) + xOffset)
 		scaledCS.LineWidth = 2
 		' The handle runs diagonally down and to the right from the rim and is 2 * entrySize
 		' long.
-		Canvas.DrawLine(scaledCS, center.X, center.Y, CSng(center.X + (2 * xOffset)), CSng(center.Y + (2 * xOffset)))
+		Canvas.DrawLine(scaledCS, center.X, center.Y, center.X + (2 * xOffset), center.Y + (2 * xOffset))
 	End Sub
 
 	Private Sub drawTokens(ByVal node As PNMLNode, ByVal nrTokens As Integer, ByVal mycs As ConnectorStyle)
@@ -320,7 +320,7 @@ Public Class visitEPNMLAndDrawPetrinet
 			Case Else
 				countText = CStr(nrTokens)
 
-				fontHeight = Convert.ToInt32(visitEPNMLAndDraw.RegularFont.Height)
+				fontHeight = visitEPNMLAndDraw.RegularFont.Height
 				sf = New StringFormat
 				sf.Alignment = StringAlignment.Center
 
