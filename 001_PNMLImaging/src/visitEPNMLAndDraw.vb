@@ -271,9 +271,8 @@ Partial Public MustInherit Class visitEPNMLAndDraw
         ' DrawOneToOneTransitions is set, and all others are shown.
         If PNML.DefaultConfiguration.Features.NetsAppearTimeless.Value Then Return True
         ' Not if net processes time, simple check :
-        Dim ret = Not (elem.InputArcsWithVirtual.IsSingleton AndAlso elem.OutputArcsWithVirtual.IsSingleton) OrElse _
+        Return Not (elem.InputArcsWithVirtual.IsSingleton AndAlso elem.OutputArcsWithVirtual.IsSingleton) OrElse _
             Features.DrawOneToOneTransitions.Value
-        Return ret
     End Function
     ''' <summary>
     ''' Tests whether an elements might be displayed.
@@ -754,9 +753,8 @@ Partial Public MustInherit Class visitEPNMLAndDraw
 
         Dim diag As Single = Drawing.MathByC.LengthF(Drawing.MathByC.MinF(pEnd2, pThis))
         Dim circleCenter As PointF = Drawing.MathByC.PlusF(pThis, Drawing.MathByC.TimesF(arcLen / diag, Drawing.MathByC.MinF(pEnd2, pThis)))
-        Dim arcCRectF As New RectangleF(circleCenter.X - bendRadius, circleCenter.Y - bendRadius,
+        Return New RectangleF(circleCenter.X - bendRadius, circleCenter.Y - bendRadius,
             2 * bendRadius, 2 * bendRadius)
-        Return arcCRectF
     End Function
     Private Shared Function addRoundedBend(ByVal pPrev As PointF, ByVal pThis As PointF, ByVal pNext As PointF, ByVal path As GraphicsPath, ByVal presentEnd As PointF) As PointF
         Dim toPrev As PointF = Drawing.MathByC.MinF(pPrev, pThis)

@@ -150,9 +150,6 @@ Public Class visitEPNMLAndDrawPetrinet
 			Canvas.DrawRectangle(cs, trans.Bounds)
 		End If
 
-		Dim sf As New StringFormat
-		sf.Alignment = StringAlignment.Center
-
 		' "?" takes precedence over "E" and "C". These letters and the "!" marker are all
 		' drawn at the node centre.
 		If trans.IsXor AndAlso trans.IsMixedCase Then
