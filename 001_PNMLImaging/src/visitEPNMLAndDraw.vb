@@ -529,7 +529,7 @@ Partial Public MustInherit Class visitEPNMLAndDraw
     '''         else 0.</returns>
     Protected Function HitSupportPoint(ByVal arc As PNML.PNMLArc, ByVal pt As Point) As Integer
 
-        Dim tol As Integer = 10 + ArcSupportPointRadius
+        Dim tol As Integer = HitTolerance + ArcSupportPointRadius
         Dim fpt As PointF = Drawing.MathByC.ToF(pt)
         Dim ptI As Integer = 0
         Dim distance As Single = Single.PositiveInfinity
