@@ -1,6 +1,4 @@
-Imports PNML.Visual
 Imports PNML
-Imports PNML.Fundamental.Nodes
 Imports System.Xml
 Imports PNMLIO.PNMLIO
 Imports System.IO
