@@ -56,7 +56,7 @@ Public Module Utilities
 #End Region
 
 #Region "Funcionality provided publically"
-    'Returns the ImageFormat for the given extension, e.g., extension ".png"
+    'Returns the encoder for the given extension, e.g., extension ".png"
     'If multiple encodes are available for this extension, returns the
     'first one that was found.
     Private Function encoderFor(ByVal fileExt As String) As ImageCodecInfo
